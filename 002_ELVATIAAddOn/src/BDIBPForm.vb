@@ -123,7 +123,7 @@ Public Class BDIBPForm
                         ' An upper bound of 2 gives three elements: the identity info and two
                         ' strings.
                         Dim args() As Object = New Object(2) {}
-                        Dim objBDIIDInfo As New ELVATIA.ELVATIAInfo.ELVATIAIdentityInfo(ELVATIA.ELVATIAInfo.IDTypes.Business_Number, objSBOForm.Items.Item("41").Specific.Value, objSBOForm.Items.Item("121").Specific.Value, objSBOForm.Items.Item("119").Specific.Value, objSBOForm.Items.Item("89").Specific.Value, "")
+                        Dim objBDIIDInfo As New ELVATIA.ELVATIAInfo.ELVATIAIdentityInfo(ELVATIA.ELVATIAInfo.IDTypes.itCompID, objSBOForm.Items.Item("41").Specific.Value, objSBOForm.Items.Item("121").Specific.Value, objSBOForm.Items.Item("119").Specific.Value, objSBOForm.Items.Item("89").Specific.Value, "")
                         args(0) = objBDIIDInfo
                         ' Items 5 and 7 are passed only in OK mode. In add mode the form gets
                         ' two empty strings.

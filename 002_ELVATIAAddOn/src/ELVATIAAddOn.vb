@@ -137,7 +137,7 @@ Public NotInheritable Class ELVATIAAddOn
 
         ' The identity is always built as a corporate ID, whatever kind of partner this is.
         Dim oELVATIAInfo As New ELVATIA.ELVATIAInfo.ELVATIAIdentityInfo( _
-        ELVATIA.ELVATIAInfo.IDTypes.CorpId, _
+        ELVATIA.ELVATIAInfo.IDTypes.itCompID, _
         ID, _
         Bank, _
         BankBranch, _
