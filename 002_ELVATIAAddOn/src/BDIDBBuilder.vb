@@ -61,7 +61,7 @@ Module BDIDBBuilder
                     oUserTables.TableDescription = Description
                     oUserTables.Update()
 
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTables)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oUserTables) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTables)
                     Return
                 Else
                     Return
@@ -79,7 +79,7 @@ Module BDIDBBuilder
 
             ' Released before RetVal is checked so the metadata object is freed on both paths. The
             ' error text comes from Company, not from the released object.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTables)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserTables) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTables)
 
             If RetVal <> 0 Then Throw New Exception(Company.GetLastErrorDescription)
 
@@ -159,7 +159,7 @@ Module BDIDBBuilder
             RetVal = oUserFieldsMD.Add
 
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
 
             If RetVal <> 0 Then Throw New Exception(Company.GetLastErrorDescription)
 
@@ -237,7 +237,7 @@ Module BDIDBBuilder
 
             RetVal = oUserObjectMD.Add
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserObjectMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserObjectMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserObjectMD)
 
             If RetVal <> 0 Then Throw New Exception(Company.GetLastErrorDescription)
 

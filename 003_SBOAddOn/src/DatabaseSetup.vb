@@ -31,7 +31,7 @@ Public Module DatabaseSetup
                 ' carries the company's last error text.
                 lRetCode = UserTablesMD.Add()
                 ' check if the table successfully added
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTablesMD)
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserTablesMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTablesMD)
                 If lRetCode <> 0 Then
                     Throw New Exception(Globals.objSBOCompany.GetLastErrorDescription)
                 End If
@@ -43,7 +43,7 @@ Public Module DatabaseSetup
                     If UserTablesMD.TableDescription <> Description Then
                         UserTablesMD.TableDescription = Description
                         UserTablesMD.Update()
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTablesMD)
+                        If System.Runtime.InteropServices.Marshal.IsComObject(UserTablesMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTablesMD)
                         Exit Sub
                     End If
                 Else
@@ -112,7 +112,7 @@ Public Module DatabaseSetup
                 UserFieldsMD.LinkedTable = LinkToTable
             End If
             lRetCode = UserFieldsMD.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFieldsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(UserFieldsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserFieldsMD)
             If lRetCode <> 0 Then
                 Throw New Exception(Globals.objSBOCompany.GetLastErrorDescription)
             End If
@@ -182,7 +182,7 @@ Public Module DatabaseSetup
             UserObjectsMD.CanYearTransfer = IIf(CanYearTransfer, BoYesNoEnum.tYES, BoYesNoEnum.tNO)
 
             lRetCode = UserObjectsMD.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserObjectsMD)
+            If System.Runtime.InteropServices.Marshal.IsComObject(UserObjectsMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserObjectsMD)
             If lRetCode <> 0 Then
                 Throw New Exception(Globals.objSBOCompany.GetLastErrorDescription)
             End If
