@@ -42,6 +42,103 @@ Module BDIDBBuilder
     End Function
 #End Region
 
+#Region "Build"
+    ''' <summary>
+    ''' Builds the schema: user tables, fields, the settings object, the document types and the
+    ''' settings record "1" at DB_VERSION with its red-light types and document behaviours. What an
+    ''' older schema already holds is kept: existing fields and objects are skipped, and an
+    ''' existing record only gets the new version.
+    ''' </summary>
+    Public Function BuildDBSchema(Company As SAPbobsCOM.Company) As Boolean
+        Dim oService As SAPbobsCOM.GeneralService
+        Dim oParams As SAPbobsCOM.GeneralDataParams
+        Dim oSettings As SAPbobsCOM.GeneralData
+        Dim oUserObjectMD As SAPbobsCOM.UserObjectsMD
+
+        Try
+            AddUserTable(Company, "COR_ELVATIA_SETTINGS", "ELVATIA Settings", SAPbobsCOM.BoUTBTableType.bott_MasterData)
+            AddUserTable(Company, "COR_ELVATIA_REDLIGHTTYP", "ELVATIA Red Light Types", SAPbobsCOM.BoUTBTableType.bott_MasterDataLines)
+            AddUserTable(Company, "COR_ELVATIA_DOCBEHAVIOR", "ELVATIA Doc Behavior", SAPbobsCOM.BoUTBTableType.bott_MasterDataLines)
+            AddUserTable(Company, "COR_DOCTYPES", "Document Types", SAPbobsCOM.BoUTBTableType.bott_NoObject)
+
+            AddMissingField(Company, "@COR_ELVATIA_SETTINGS", "DBVer", "DB Version", SAPbobsCOM.BoFieldTypes.db_Numeric)
+            AddMissingField(Company, "@COR_ELVATIA_SETTINGS", "SrvAddr", "Service Address", SAPbobsCOM.BoFieldTypes.db_Alpha, 254)
+            AddMissingField(Company, "@COR_ELVATIA_SETTINGS", "MinDirFrz", "Freeze From Rating", SAPbobsCOM.BoFieldTypes.db_Numeric)
+            AddMissingField(Company, "@COR_ELVATIA_SETTINGS", "HandleDocs", "Document Behavior", SAPbobsCOM.BoFieldTypes.db_Alpha, 1)
+            AddMissingField(Company, "@COR_ELVATIA_REDLIGHTTYP", "Code", "Type Code", SAPbobsCOM.BoFieldTypes.db_Numeric)
+            AddMissingField(Company, "@COR_ELVATIA_REDLIGHTTYP", "Name", "Type Name", SAPbobsCOM.BoFieldTypes.db_Alpha, 100)
+            AddMissingField(Company, "@COR_ELVATIA_REDLIGHTTYP", "IsShown", "Shown", SAPbobsCOM.BoFieldTypes.db_Alpha, 1)
+            AddMissingField(Company, "@COR_ELVATIA_DOCBEHAVIOR", "DocType", "Document Type", SAPbobsCOM.BoFieldTypes.db_Alpha, 20)
+            AddMissingField(Company, "@COR_ELVATIA_DOCBEHAVIOR", "DirBlock", "Block From Rating", SAPbobsCOM.BoFieldTypes.db_Numeric)
+            AddMissingField(Company, "@COR_ELVATIA_DOCBEHAVIOR", "DirAlert", "Alert From Rating", SAPbobsCOM.BoFieldTypes.db_Numeric)
+            AddMissingField(Company, "@COR_DOCTYPES", "FormType", "Form Type", SAPbobsCOM.BoFieldTypes.db_Alpha, 20)
+            AddMissingField(Company, "OCRD", "ELVATIAFrzDr", "ELVATIA Freeze Rating", SAPbobsCOM.BoFieldTypes.db_Numeric)
+            AddMissingField(Company, "RCT1", "ELVATIAActSt", "ELVATIA Account Status", SAPbobsCOM.BoFieldTypes.db_Alpha, 254)
+
+            oUserObjectMD = Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserObjectsMD)
+            If Not oUserObjectMD.GetByKey("COR_ELVATIA_SETTINGS") Then
+                AddUserObject(Company, "COR_ELVATIA_SETTINGS", "COR_ELVATIA_SETTINGS", "COR_ELVATIA_SETTINGS", SAPbobsCOM.BoUDOObjType.boud_MasterData, _
+                              {New KeyValuePair(Of String, String)("COR_ELVATIA_REDLIGHTTYP", "COR_ELVATIA_REDLIGHTTYP"), _
+                               New KeyValuePair(Of String, String)("COR_ELVATIA_DOCBEHAVIOR", "COR_ELVATIA_DOCBEHAVIOR")}, _
+                              False, False, False, False, False, False, False, True)
+            End If
+
+            ' Rows that exist already are refused by UserTable.Add and stay as they are.
+            AddDocType(Company, "23", "הצעת מחיר", "149")
+            AddDocType(Company, "17", "הזמנת לקוח", "139")
+            AddDocType(Company, "15", "תעודת משלוח", "140")
+            AddDocType(Company, "13", "חשבונית מס", "133")
+
+            oService = Company.GetCompanyService().GetGeneralService("COR_ELVATIA_SETTINGS")
+            oParams = oService.GetDataInterface(SAPbobsCOM.BoGeneralServiceDataInterfaces.gsGeneralDataParams)
+            oParams.SetProperty("Code", "1")
+            Try
+                oSettings = oService.GetByParams(oParams)
+            Catch ex As Exception
+                oSettings = Nothing
+            End Try
+
+            If IsNothing(oSettings) Then
+                ' The service address is left empty: the user sets it in the settings form.
+                oSettings = oService.GetDataInterface(SAPbobsCOM.BoGeneralServiceDataInterfaces.gsGeneralData)
+                oSettings.SetProperty("Code", "1")
+                oSettings.SetProperty("Name", "ELVATIA")
+                oSettings.SetProperty("U_DBVer", DB_VERSION)
+                oSettings.SetProperty("U_SrvAddr", "")
+                oSettings.SetProperty("U_MinDirFrz", 7)
+                oSettings.SetProperty("U_HandleDocs", "Y")
+                AddRedLightType(oSettings, "1", "שיקים חוזרים")
+                AddRedLightType(oSettings, "2", "חשבון מוגבל")
+                AddRedLightType(oSettings, "3", "שעבודים")
+                AddRedLightType(oSettings, "4", "תביעות משפטיות", False)
+                AddDocBehavior(oSettings, "17", 9, 6)
+                AddDocBehavior(oSettings, "13", 8, 5)
+                oService.Add(oSettings)
+            Else
+                oSettings.SetProperty("U_DBVer", DB_VERSION)
+                oService.Update(oSettings)
+            End If
+
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Adds the field only when its table has no column U_Name yet.
+    ''' </summary>
+    Private Sub AddMissingField(Company As SAPbobsCOM.Company, TableName As String, Name As String, Description As String, Type As SAPbobsCOM.BoFieldTypes, Optional Size As Integer = 0)
+        Dim rs As SAPbobsCOM.Recordset = Company.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+
+        rs.DoQuery("Select top 1 * From [" & TableName & "]")
+        For i As Integer = 0 To rs.Fields.Count - 1
+            If rs.Fields.Item(i).Name = "U_" & Name Then Return
+        Next
+        AddUserField(Company, TableName, Name, Description, Type, False, Size)
+    End Sub
+#End Region
+
 #Region "Create DB Items"
     ''' <summary>
     ''' An existing table of the same type is kept as it is, with only a changed description written

@@ -27,7 +27,7 @@ Public Class ELVATIACardsReportForm
 
 #Region "Runner Ctor - Supply the existing form"
     Public Sub New(ByVal SBOAddOn As SBOAddOn.SBOAddOn, ByVal Form As SAPbouiCOM.Form)
-        MyBase.New(Form)
+        MyBase.New(SBOAddOn, Form)
     End Sub
 #End Region
 

@@ -18,7 +18,7 @@ Public Class ELVATIACardsReportSettingsForm
 
 #Region "Runner Ctor - Supply the existing form"
     Public Sub New(ByVal SBOAddOn As SBOAddOn.SBOAddOn, ByVal Form As SAPbouiCOM.Form)
-        MyBase.New(Form)
+        MyBase.New(SBOAddOn, Form)
     End Sub
 #End Region
 
@@ -122,7 +122,7 @@ Public Class ELVATIACardsReportSettingsForm
     Protected Overrides Function SetItems(ByRef strError As String) As Boolean
         Try
             ' Fills combo "9" with customer groups only, which are the groups of GroupType 'C'.
-            SBOAddOn.GeneralFuncs.FillComboBox(Me.objSBOForm.Items.Item("9"), objSBOCompany, "Select GroupCode, GroupName From OCRG Where GroupType = 'C'", "GroupCode", "GroupName", True, True, False)
+            SBOAddOn.GeneralFuncs.FillComboBox(Me.objSBOForm.Items.Item("9").Specific.ValidValues, objSBOCompany, "Select GroupCode, GroupName From OCRG Where GroupType = 'C'", "GroupCode", "GroupName", True, True, False)
             ' Defaults the threshold to the business-logic minimum rating for freezing a card.
             Me.objSBOForm.DataSources.UserDataSources.Item("USER_03").ValueEx = BusinessLogic.MinDirToFreezeCard.ToString
             Me.objSBOForm.DataSources.UserDataSources.Item("USER_04").ValueEx = "Y"
@@ -169,6 +169,66 @@ Public Class ELVATIACardsReportSettingsForm
         End Try
     End Function
 #End Region
+
+    ''' <summary>
+    ''' A choice in CFL_2 or CFL_3 writes the chosen code into its edit; the run button runs the
+    ''' bulk update.
+    ''' </summary>
+    Public Overrides Sub HandleItemEvent(ByVal pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+        If pVal.BeforeAction Then Exit Sub
+        Select Case pVal.ItemUID
+            Case "5", "7"
+                If pVal.EventType = SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST Then
+                    Dim strCardCode As String = SBOAddOn.GeneralFuncs.GetChooseFromListValue(pVal, "CardCode")
+                    If strCardCode <> "" Then Me.objSBOForm.DataSources.UserDataSources.Item(IIf(pVal.ItemUID = "5", "USER_01", "USER_02")).ValueEx = strCardCode
+                End If
+            Case "btnRun"
+                If pVal.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then RunBulkUpdate()
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Writes the threshold to U_ELVATIAFrzDr of each customer of the chosen group and range, then
+    ''' opens the report over them.
+    ''' </summary>
+    Private Sub RunBulkUpdate()
+        Dim lstCards As New List(Of String)
+        Dim rs As SAPbobsCOM.Recordset
+        Dim objBP As SAPbobsCOM.BusinessPartners
+        Dim strGroup, strFrom, strTo, strCardCode As String
+
+        With Me.objSBOForm.DataSources.UserDataSources
+            strGroup = .Item("USER_05").ValueEx
+            strFrom = .Item("USER_01").ValueEx
+            strTo = .Item("USER_02").ValueEx
+        End With
+
+        ' The group and range are applied in code.
+        rs = objSBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        rs.DoQuery("Select CardCode, GroupCode From OCRD Where CardType = 'C' Order By CardCode")
+        While Not rs.EoF
+            strCardCode = rs.Fields.Item("CardCode").Value.ToString()
+            If (strGroup = "" OrElse rs.Fields.Item("GroupCode").Value.ToString() = strGroup) AndAlso _
+                (strFrom = "" OrElse String.CompareOrdinal(strCardCode, strFrom) >= 0) AndAlso _
+                (strTo = "" OrElse String.CompareOrdinal(strCardCode, strTo) <= 0) Then lstCards.Add(strCardCode)
+            rs.MoveNext()
+        End While
+
+        If lstCards.Count = 0 Then
+            objSBOApp.StatusBar.SetText("לא נמצאו לקוחות בטווח", SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+            Exit Sub
+        End If
+
+        objBP = objSBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
+        For Each strCardCode In lstCards
+            If objBP.GetByKey(strCardCode) Then
+                objBP.UserFields.Fields.Item("U_ELVATIAFrzDr").Value = Val(Me.objSBOForm.DataSources.UserDataSources.Item("USER_03").ValueEx)
+                objBP.Update()
+            End If
+        Next
+
+        objSBOAddOn.OpenUserFormWithParams(GetType(ELVATIACardsReportForm), New Object() {Me, lstCards.ToArray(), Me.objSBOForm.DataSources.UserDataSources.Item("USER_04").ValueEx = "Y"})
+    End Sub
 
     Public Overrides Sub HandleDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
         Select Case BusinessObjectInfo.EventType

@@ -21,7 +21,7 @@ Partial Public Class ELVATIAQueryForm
         strCardName = ""
     End Sub
     Public Sub New(ByVal SBOAddOn As SBOAddOn.SBOAddOn, ByVal Form As SAPbouiCOM.Form)
-        MyBase.New(Form, False)
+        MyBase.New(SBOAddOn, Form)
         strCardName = ""
     End Sub
     Public Sub New(ByVal SBOAddOn As SBOAddOn.SBOAddOn, ByVal [params]() As Object)
@@ -165,15 +165,20 @@ Partial Public Class ELVATIAQueryForm
 
     Public Overrides Sub HandleBrowserEvent(ByVal EventType As SBOAddOn.SBOForm.BrowserEventTypes, ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
         Select Case EventType
-            Case SBOAddOn.SBOForm.BrowserEventTypes.beAdd
+            Case SBOAddOn.SBOForm.BrowserEventTypes.betAdd
                 If Not pVal.BeforeAction Then
                     objSBOForm.ActiveItem = "3"
                 End If
-            Case SBOAddOn.SBOForm.BrowserEventTypes.beOnClickFirst
+            Case SBOAddOn.SBOForm.BrowserEventTypes.betFirst
                 If Not pVal.BeforeAction Then
                     objSBOForm.ActiveItem = "3"
                 End If
         End Select
+        ' After the client's move, the customer GetNextRecord gives is loaded.
+        If Not pVal.BeforeAction Then
+            Dim strNextCard As String = GetNextRecord(strCardCode, EventType)
+            If strNextCard <> "" Then LoadELVATIAInfo(strNextCard, False)
+        End If
         ' Recorded for every browser event, before and after the action alike.
         betLastBrowserEvent = EventType
     End Sub
@@ -193,16 +198,16 @@ Partial Public Class ELVATIAQueryForm
 
         Select Case BrowserType
             ' First and Last ignore CardCode. beOnClickFirst behaves like beFirst.
-            Case SBOAddOn.SBOForm.BrowserEventTypes.beOnClickFirst, SBOAddOn.SBOForm.BrowserEventTypes.beFirst
+            Case SBOAddOn.SBOForm.BrowserEventTypes.betFirst, SBOAddOn.SBOForm.BrowserEventTypes.betFirst
                 strCriteria = ""
                 strSort = " Order By CardCode ASC"
-            Case SBOAddOn.SBOForm.BrowserEventTypes.beLast
+            Case SBOAddOn.SBOForm.BrowserEventTypes.betLast
                 strCriteria = ""
                 strSort = " Order By CardCode DESC"
-            Case SBOAddOn.SBOForm.BrowserEventTypes.beNext
+            Case SBOAddOn.SBOForm.BrowserEventTypes.betNext
                 strCriteria = " and CardCode > '" & Replace(CardCode, "'", "''") & "'"
                 strSort = " Order By CardCode ASC"
-            Case SBOAddOn.SBOForm.BrowserEventTypes.beprevious
+            Case SBOAddOn.SBOForm.BrowserEventTypes.betPrevious
                 strCriteria = " and CardCode < '" & Replace(CardCode, "'", "''") & "'"
                 strSort = " Order By CardCode DESC"
             Case Else
@@ -224,10 +229,10 @@ Partial Public Class ELVATIAQueryForm
                 ' nothing and returns C001; Previous from C001 returns C003. The recursive
                 ' call passes ReSkip False, so an empty customer table ends after one retry
                 ' instead of recursing forever.
-                If BrowserType = SBOAddOn.SBOForm.BrowserEventTypes.beNext Then
-                    Return GetNextRecord(CardCode, SBOAddOn.SBOForm.BrowserEventTypes.beFirst, False)
-                ElseIf BrowserType = SBOAddOn.SBOForm.BrowserEventTypes.beprevious Then
-                    Return GetNextRecord(CardCode, SBOAddOn.SBOForm.BrowserEventTypes.beLast, False)
+                If BrowserType = SBOAddOn.SBOForm.BrowserEventTypes.betNext Then
+                    Return GetNextRecord(CardCode, SBOAddOn.SBOForm.BrowserEventTypes.betFirst, False)
+                ElseIf BrowserType = SBOAddOn.SBOForm.BrowserEventTypes.betPrevious Then
+                    Return GetNextRecord(CardCode, SBOAddOn.SBOForm.BrowserEventTypes.betLast, False)
                 End If
             End If
             '-------------------------------------------------------------------------------

@@ -29,7 +29,7 @@ Public Class ELVATIASettingsForm
     End Sub
 
     Public Sub New(ByVal SBOAddOn As SBOAddOn.SBOAddOn, ByVal Form As SAPbouiCOM.Form)
-        MyBase.New(Form, False)
+        MyBase.New(SBOAddOn, Form)
         betLastBrowserEvent = 0
     End Sub
 
@@ -120,6 +120,26 @@ Public Class ELVATIASettingsForm
 
 #Region "Form initialization"
 
+    ''' <summary>
+    ''' Takes the red-light types matrix and shows the settings record, "1".
+    ''' </summary>
+    Protected Overrides Function SetItems(ByRef strError As String) As Boolean
+        Try
+            mRedLights = objSBOForm.Items.Item("mRedLights").Specific
+            BrowseToRecord("1")
+            Return True
+        Catch ex As Exception
+            strError = ex.Message
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The client saves the record and its lines itself; the data events reload the settings.
+    ''' </summary>
+    Public Overrides Sub HandleItemEvent(ByVal pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    End Sub
+
     Protected Overrides Sub SetItemsToAdd()
     End Sub
 
@@ -163,11 +183,11 @@ Public Class ELVATIASettingsForm
     ''' </summary>
     Public Overrides Sub HandleBrowserEvent(ByVal EventType As SBOAddOn.SBOForm.BrowserEventTypes, ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
         Select Case EventType
-            Case BrowserEventTypes.bet_ADD
+            Case BrowserEventTypes.betAdd
                 If Not pVal.BeforeAction Then
                     objSBOForm.ActiveItem = "3"
                 End If
-            Case BrowserEventTypes.bet_FIND
+            Case BrowserEventTypes.betFind
                 If Not pVal.BeforeAction Then
                     objSBOForm.ActiveItem = "3"
                 End If

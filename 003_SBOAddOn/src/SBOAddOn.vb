@@ -76,6 +76,7 @@ Public MustInherit Class SBOAddOn
         If GetDIObject Then
             'Gets the DI Company Object
             objSBOCompany = objSBOApp.Company.GetDICompany
+            Globals.objSBOCompany = objSBOCompany
 
             'If it fails for any reason then throw an exception
             If IsNothing(objSBOCompany) Then Throw New Exception("Error while initiating the Add-On" & vbCrLf & strD)

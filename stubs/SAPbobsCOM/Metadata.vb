@@ -137,6 +137,10 @@ Public Class UserObjectsMD
         objCompany = Company
     End Sub
 
+    Public Function GetByKey(ByVal ObjectCode As String) As Boolean
+        Return objCompany.Database.Query("SELECT Code FROM OUDO WHERE Code = ?", ObjectCode).Rows.Count > 0
+    End Function
+
     ''' <summary>Registers the object over its user table and child tables (OUDO, UDO1).</summary>
     Public Function Add() As Integer
         Dim db As StubDatabase = objCompany.Database
