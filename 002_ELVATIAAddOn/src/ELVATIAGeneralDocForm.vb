@@ -105,6 +105,8 @@ Public Class ELVATIAGeneralDocForm
             Case "4", "54"
                 Select Case pVal.EventType
                     Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
+                        ' The client gives the chosen rows only after the choice.
+                        If pVal.BeforeAction Then Exit Select
                         strCardCode = CType(pVal, SAPbouiCOM.IChooseFromListEvent).SelectedObjects.GetValue("CardCode", 0)
 
                         ' Only after the choice, and only for a non-empty code, the flag is

@@ -127,7 +127,7 @@ Public Class SBOChooseFromList
         Else
             Select Case pVal.ItemUID
                 Case "1"
-                    If pVal.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then
+                    If pVal.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED And pVal.BeforeAction Then
                         ' Confirming with nothing selected cancels the press, so the window stays
                         ' open.
                         If grCFL.Rows.SelectedRows.Count = 0 Then

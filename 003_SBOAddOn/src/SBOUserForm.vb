@@ -126,6 +126,15 @@ Public MustInherit Class SBOUserForm
     End Function
 
     ''' <summary>
+    ''' Shows record RecordID of the form's user object: the client's find on its key, Code.
+    ''' </summary>
+    Public Sub BrowseToRecord(RecordID As String)
+        objSBOForm.Mode = SAPbouiCOM.BoFormMode.fm_FIND_MODE
+        objSBOForm.DataSources.DBDataSources.Item(0).SetValue("Code", 0, RecordID)
+        objSBOForm.Items.Item("1").Click()
+    End Sub
+
+    ''' <summary>
     ''' Shares the counter with form UIDs, so generated IDs never repeat within the process.
     ''' </summary>
     Protected Shared Function GetNewUniqueID(val As String) As String

@@ -22,10 +22,16 @@ Public Class StubDatabase
     ''' <summary>Runs a query; values are bound to the ? placeholders in order.</summary>
     Public Function Query(ByVal Sql As String, ParamArray Values() As Object) As DataTable
         Using con = Open(), cmd = MakeCommand(con, Sql, Values)
+            ' Mono's reader marks the first column of a two-column key unique: constraints are off.
             Dim dt As New DataTable()
+            Dim ds As New DataSet With {.EnforceConstraints = False}
+            ds.Tables.Add(dt)
             Using rdr = cmd.ExecuteReader()
                 dt.Load(rdr)
             End Using
+            dt.PrimaryKey = Nothing
+            dt.Constraints.Clear()
+            ds.Tables.Remove(dt)
             Return dt
         End Using
     End Function
