@@ -138,10 +138,10 @@ Class Action
         If mPath <> "" Then
             Try
 
-                If System.IO.File.Exists(mPath & "\HelloWorld.exe") Then
-                    System.IO.File.Delete(mPath & "\HelloWorld.exe")
+                If System.IO.File.Exists(mPath & "\ELVATIAAddOn.exe") Then
+                    System.IO.File.Delete(mPath & "\ELVATIAAddOn.exe")
 
-                    MessageBox.Show(mPath & "\HelloWorld.exe was deleted")
+                    MessageBox.Show(mPath & "\ELVATIAAddOn.exe was deleted")
 
 
                     ' The host is told the uninstall finished only when the exe was found and
@@ -150,7 +150,7 @@ Class Action
 
                 Else
 
-                    MessageBox.Show(mPath & "\HelloWorld.exe was not found")
+                    MessageBox.Show(mPath & "\ELVATIAAddOn.exe was not found")
 
                 End If
 
@@ -292,7 +292,8 @@ Class Action
     ''' <summary>
     ''' The first rename ends the wait and stops further events.
     ''' </summary>
-    Private Sub FileWatcher_Renamed(ByVal sender As Object, ByVal e As System.IO.RenamedEventArgs) Handles FileWatcher.Renamed
+    Private Sub FileWatcher_Renamed(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles FileWatcher.Renamed, FileWatcher.Created, FileWatcher.Changed
+        ' Mono's File.Move links and unlinks, so a rename is never seen there: a created file ends the wait too.
         bFileCreated = True
         Me.FileWatcher.EnableRaisingEvents = False
     End Sub
