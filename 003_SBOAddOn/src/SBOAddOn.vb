@@ -209,8 +209,8 @@ Public MustInherit Class SBOAddOn
             ' On a non-zero result, ConnectionError receives the DI error text and Nothing is
             ' returned. On an exception, Nothing is returned and ConnectionError is left
             ' unchanged.
+            If lError = 0 Then lError = newCompany.Connect()
             If lError = 0 Then
-                newCompany.Connect()
                 'Create a new User object and set the SBO user.
                 objSBOUser = newCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUsers)
                 objSBOUser.GetByKey(newCompany.UserSignature)
@@ -275,9 +275,10 @@ Public MustInherit Class SBOAddOn
     Private Sub SetEventFilters()
         Dim eventTypes As New Dictionary(Of SAPbouiCOM.BoEventTypes, Integer)
         Dim SetFilters As New SAPbouiCOM.EventFilters
-        ' Only the entry assembly is scanned, so form classes must live in the executable to be
-        ' registered. This is why SBOChooseFromList is added by hand below.
-        For Each sType As Type In System.Reflection.Assembly.GetEntryAssembly.GetTypes
+        ' Only the entry assembly (the add-on's own when hosted where there is none, as under a
+        ' test runner) is scanned, so form classes must live in the executable to be registered.
+        ' This is why SBOChooseFromList is added by hand below.
+        For Each sType As Type In If(System.Reflection.Assembly.GetEntryAssembly, Me.GetType.Assembly).GetTypes
             SetType(sType, SetFilters, eventTypes)
         Next
         SetType(GetType(SBOChooseFromList), SetFilters, eventTypes)
