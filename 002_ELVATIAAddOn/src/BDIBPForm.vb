@@ -118,7 +118,7 @@ Public Class BDIBPForm
                     pVal.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED And _
                     pVal.BeforeAction = True Then
                     ' With item 41 empty, nothing opens. Its value is passed as the
-                    ' Business_Number ID.
+                    ' company ID (itCompID).
                     If objSBOForm.Items.Item("41").Specific.Value <> "" Then
                         ' An upper bound of 2 gives three elements: the identity info and two
                         ' strings.

@@ -28,18 +28,21 @@ Partial Public Class ELVATIAQueryForm
 
     ''' <summary>
     ''' Shows the report of CardCode, or of biID when CardCode is empty. A report the service
-    ''' refused shows its error on the status bar.
+    ''' refused, or a query that failed, shows its error on the status bar.
     ''' </summary>
     Private Sub LoadELVATIAInfo(ByVal CardCode As String, ByVal ForceUpdate As Boolean)
         Dim objInfo As ELVATIA.ELVATIAInfo
 
         Try
             If CardCode <> "" Then
-                Dim objResult As SBOBDIInfo = BPActions.GetELVATIAInfo(CardCode, boolIncludeBank, ForceUpdate)
-                If IsNothing(objResult) Then Throw New Exception("כרטיס " & CardCode & " לא נמצא")
+                Dim objBP As SAPbobsCOM.BusinessPartners = objSBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
+                If Not objBP.GetByKey(CardCode) Then Throw New Exception("כרטיס " & CardCode & " לא נמצא")
+                ' The card is the form's current one before its query, so a failed query still names it
+                ' and browsing moves on from it.
                 strCardCode = CardCode
-                strCardName = objResult.BusinessPartner.CardName
-                objInfo = objResult.Info
+                strCardName = objBP.CardName
+                objSBOForm.Title = strFormTitle & ": " & strCardCode & " " & strCardName & " (" & objBP.FederalTaxID & ")"
+                objInfo = BPActions.GetELVATIAInfo(CardCode, boolIncludeBank, ForceUpdate).Info
                 biID = objInfo.IdentityInfo
             ElseIf Not IsNothing(biID) Then
                 objInfo = New ELVATIA.ELVATIASession(BusinessLogic.ServiceAddress).GetInfo(biID, {ELVATIA.ELVATIASession.ELVATIAServiceTypes.bstCompFinanceInfo, ELVATIA.ELVATIASession.ELVATIAServiceTypes.bstDirInfo, ELVATIA.ELVATIASession.ELVATIAServiceTypes.bstObligeInfo, ELVATIA.ELVATIASession.ELVATIAServiceTypes.bstBankAccountInfo})

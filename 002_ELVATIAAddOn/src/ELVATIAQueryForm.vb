@@ -197,8 +197,8 @@ Partial Public Class ELVATIAQueryForm
         Dim strCriteria, strSort As String
 
         Select Case BrowserType
-            ' First and Last ignore CardCode. beOnClickFirst behaves like beFirst.
-            Case SBOAddOn.SBOForm.BrowserEventTypes.betFirst, SBOAddOn.SBOForm.BrowserEventTypes.betFirst
+            ' First and Last ignore CardCode.
+            Case SBOAddOn.SBOForm.BrowserEventTypes.betFirst
                 strCriteria = ""
                 strSort = " Order By CardCode ASC"
             Case SBOAddOn.SBOForm.BrowserEventTypes.betLast
@@ -295,9 +295,10 @@ Partial Public Class ELVATIAQueryForm
             End If
 
             If Not IsNothing(Info.ObligeInfo) Then
-                ' Example: 1234567.8 is shown as "1,234,568". When ObligeInfo is Nothing, this
-                ' field is not cleared and keeps its previous value.
+                ' Example: 1234567.8 is shown as "1,234,568".
                 CType(objSBOForm.Items.Item("15").Specific, SAPbouiCOM.EditText).String = Info.ObligeInfo.Oblige.ToString("#,##0")
+            Else
+                CType(objSBOForm.Items.Item("15").Specific, SAPbouiCOM.EditText).String = ""
             End If
 
             If Not IsNothing(Info.DirInfo) Then

@@ -203,8 +203,8 @@ Class Action
             ExtractFile("sargel_dirug", "jpg", "Resources\Images")
             ExtractFile("small_logo", "jpg", "Resources\Images")
 
-            ' Waits until the watcher has seen a rename. The flag is shared, set by the first
-            ' rename and never reset here, so later installs in the same process do not wait.
+            ' Waits until the watcher has seen a rename, created or changed file. The flag is shared,
+            ' set by the first such event and never reset here, so later installs in the same process do not wait.
             While bFileCreated = False
                 Application.DoEvents()
             End While
@@ -262,8 +262,8 @@ Class Action
                 System.IO.File.Delete(destination)
             End If
 
-            ' Moving the .tmp file within the same folder counts as a rename for the watcher, and
-            ' that is what sets bFileCreated. The destination only appears once it is fully
+            ' Moving the .tmp file within the same folder counts as a rename for the watcher, which
+            ' (like a created or changed file) sets bFileCreated. The destination only appears once it is fully
             ' written.
             System.IO.File.Move(newName, destination)
 
@@ -290,7 +290,7 @@ Class Action
 #Region " FileWatcher Event handler "
 
     ''' <summary>
-    ''' The first rename ends the wait and stops further events.
+    ''' The first rename, created or changed file ends the wait and stops further events.
     ''' </summary>
     Private Sub FileWatcher_Renamed(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles FileWatcher.Renamed, FileWatcher.Created, FileWatcher.Changed
         ' Mono's File.Move links and unlinks, so a rename is never seen there: a created file ends the wait too.

@@ -13,7 +13,8 @@ Public Class BPActions
     ''' <summary>
     ''' The partner and its report; Nothing when the partner does not exist. The identity is the
     ''' partner's tax ID, with its default bank, branch and account when IncludeBank. A kept report
-    ''' is reused until its ValidDate unless ForceUpdate or the bank is wanted and it lacks it.
+    ''' is reused until its ValidDate while the partner's tax ID is the one it was asked for, unless
+    ''' the bank is wanted and it lacks it; ForceUpdate drops it before asking again.
     ''' </summary>
     Public Shared Function GetELVATIAInfo(ByVal CardCode As String, ByVal IncludeBank As Boolean, ByVal ForceUpdate As Boolean) As SBOBDIInfo
         Dim objBP As SAPbobsCOM.BusinessPartners
@@ -24,8 +25,9 @@ Public Class BPActions
         objBP = BusinessLogic.SBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
         If Not objBP.GetByKey(CardCode) Then Return Nothing
 
-        If Not ForceUpdate AndAlso dicReports.TryGetValue(CardCode, kvpKept) AndAlso kvpKept.Key.ValidDate >= Today _
-            AndAlso (kvpKept.Value Or Not IncludeBank) Then
+        If ForceUpdate Then dicReports.Remove(CardCode)
+        If dicReports.TryGetValue(CardCode, kvpKept) AndAlso kvpKept.Key.ValidDate >= Today _
+            AndAlso kvpKept.Key.IdentityInfo.EntityID = objBP.FederalTaxID AndAlso (kvpKept.Value Or Not IncludeBank) Then
             Return New SBOBDIInfo With {.BusinessPartner = objBP, .Info = kvpKept.Key}
         End If
 

@@ -84,7 +84,7 @@ Public Class BusinessLogic
 
 #Region "Functions"
     ''' <summary>
-    ''' Reads the settings record. Without a record (schema not built yet) the defaults stay.
+    ''' Reads the settings record. Without a record (schema not built yet) GetByParams throws.
     ''' </summary>
     Public Shared Sub InitSettings()
         Dim oService As SAPbobsCOM.GeneralService

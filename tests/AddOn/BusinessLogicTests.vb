@@ -69,6 +69,13 @@ Public Class BusinessLogicTests
             Assert.Same(objWithBank, BPActions.GetELVATIAInfo("C001", False, False).Info)
             Assert.NotSame(objWithBank, BPActions.GetELVATIAInfo("C001", False, True).Info)
             Assert.Null(BPActions.GetELVATIAInfo("NOPE", False, False))
+
+            ' A changed tax ID is asked again; a forced query that fails leaves no older report behind.
+            objHost.Company.Database.Execute("UPDATE OCRD SET LicTradNum = '522222222', DflAccount = '999999' WHERE CardCode = 'C001'")
+            Dim objChanged As ELVATIA.ELVATIAInfo = BPActions.GetELVATIAInfo("C001", False, False).Info
+            Assert.Equal(8, objChanged.DirInfo.DirCode)
+            Assert.False(BPActions.GetELVATIAInfo("C001", True, True).Info.Valid)
+            Assert.NotSame(objChanged, BPActions.GetELVATIAInfo("C001", False, False).Info)
         End Using
     End Sub
 End Class

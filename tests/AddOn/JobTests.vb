@@ -31,10 +31,11 @@ Public Class JobTests
     Public Sub QueryFormBrowsesCustomersAroundAndShowsServiceErrors()
         Using objHost As New AddOnHost()
             objHost.BuildSchema()
-            Dim strOut As String = objHost.Run("menu COR_ELVATIA_002", "menu 1290", "menu 1289", "print", "menu 1288", "press 45")
+            Dim strOut As String = objHost.Run("menu COR_ELVATIA_002", "menu 1290", "menu 1289", "print", "menu 1288", "press 45", "print")
             Assert.Contains("No data for ID 599999999", strOut)
             Assert.Contains("C001 Alpha Ltd (511111111)", strOut)
             Assert.Contains("15 = 750,000", strOut)
+            Assert.Contains("  15 = " & vbLf, strOut.Substring(strOut.LastIndexOf("> print")))
         End Using
     End Sub
 
