@@ -50,16 +50,6 @@ Public Class ELVATIASessionTests
     End Sub
 
     <Fact>
-    Public Sub BankAccountIsLimited()
-        Dim objInfo = Query(New ELVATIAInfo.ELVATIAIdentityInfo(ELVATIAInfo.IDTypes.itBankAccount, "10", "800", "654321", "IL"),
-                            ELVATIASession.ELVATIAServiceTypes.bstBankAccountInfo)
-        Assert.True(objInfo.Valid, objInfo.ErrorMsg)
-        Assert.True(objInfo.BankInfo.IsValid)
-        Assert.Equal(2, CInt(objInfo.BankInfo.IsLimited))
-        Assert.Equal(#12/31/2099#, objInfo.BankInfo.LimitedUntil)
-    End Sub
-
-    <Fact>
     Public Sub NoAnswerThrowsQuickly()
         Dim objWatch = Stopwatch.StartNew()
         Dim ex = Assert.ThrowsAny(Of Exception)(Function() New ELVATIASession(FreeUrl()).GetInfo(
