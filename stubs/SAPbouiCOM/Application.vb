@@ -123,7 +123,7 @@ Partial Public Class Application
                               Optional Selected As DataTable = Nothing) As Boolean
         If Not Passes(t, f.TypeEx) Then Return True
         Dim e As New SAPbouiCOM.ItemEvent With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .FormMode = f.Mode, .ItemUID = ItemUID,
-            .ColUID = ColUID, .Row = Row, .EventType = t, .BeforeAction = Before, .ActionSuccess = Before OrElse Success,
+            .ColUID = ColUID, .Row = Row, .EventType = t, .BeforeAction = Before, .ActionSuccess = Not Before AndAlso Success,
             .ItemChanged = t = BoEventTypes.et_VALIDATE, .ChooseFromListUID = CflUID, .SelectedObjects = Selected}, b As Boolean = True
         Guard("ItemEvent", Sub() RaiseEvent ItemEvent(f.UniqueID, e, b))
         Return b OrElse Not Before
@@ -132,7 +132,7 @@ Partial Public Class Application
     Friend Function RaiseData(f As Form, t As BoEventTypes, Before As Boolean, Key As String, Optional Success As Boolean = True) As Boolean
         If Not Passes(t, f.TypeEx) Then Return True
         Dim e As New BusinessObjectInfo With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .EventType = t, .BeforeAction = Before,
-            .ActionSuccess = Before OrElse Success, .ObjectKey = Key, .Type = f.ObjectType}, b As Boolean = True
+            .ActionSuccess = Not Before AndAlso Success, .ObjectKey = Key, .Type = f.ObjectType}, b As Boolean = True
         Guard("FormDataEvent", Sub() RaiseEvent FormDataEvent(e, b))
         Return b OrElse Not Before
     End Function

@@ -45,6 +45,7 @@ End Class
 Public Class ProbeForm
     Inherits SBOUserForm
     Public ReadOnly Log As New List(Of String)
+    Public RefuseClose As Boolean
     Public Shared ReadOnly Property FormType As String = "ProbeForm"
     Public Overrides ReadOnly Property ListensToBrowserEvents As Boolean = True
     Protected Overrides ReadOnly Property XMLDataFile As String = ""
@@ -107,6 +108,7 @@ Public Class ProbeForm
 
     Public Overrides Sub HandleItemEvent(pVal As ItemEvent, ByRef BubbleEvent As Boolean)
         Log.Add(pVal.EventType.ToString & " " & pVal.ItemUID & " " & pVal.BeforeAction & " " & GeneralFuncs.GetChooseFromListValue(pVal, "CardName"))
+        If RefuseClose AndAlso pVal.EventType = BoEventTypes.et_FORM_CLOSE AndAlso pVal.BeforeAction Then BubbleEvent = False
     End Sub
 
     Public Overrides Sub HandleDataEvent(ByRef BusinessObjectInfo As BusinessObjectInfo, ByRef BubbleEvent As Boolean)

@@ -66,6 +66,10 @@ Public Class SBOAddOnTests
     Public Sub ChildClosingReturnsToItsParent()
         Dim objParent = Open(), objChild = Open()
         objAddOn.AddChildForm(objChild.Form, objParent, "11")
+        objChild.RefuseClose = True
+        Play("close")
+        Assert.Empty(objParent.Log)
+        objChild.RefuseClose = False
         Play("close")
         Assert.Equal({"child closed 11"}, objParent.Log)
     End Sub
