@@ -51,7 +51,6 @@ End Enum
 Public Class Company
     Private objDb As StubDatabase
     Private strCookie As String = ""
-    Private intErr As Integer
     Private strErr As String = ""
 
     Public Property CompanyDB As String = ""
@@ -135,17 +134,12 @@ Public Class Company
         Return New CompanyService(Me)
     End Function
 
-    Public Function GetLastErrorCode() As Integer
-        Return intErr
-    End Function
-
     Public Function GetLastErrorDescription() As String
         Return strErr
     End Function
 
-    ''' <summary>Keeps the error for GetLastError* and returns its code.</summary>
+    ''' <summary>Keeps the error for GetLastErrorDescription and returns its code.</summary>
     Friend Function Fail(ByVal Code As Integer, ByVal Description As String) As Integer
-        intErr = Code
         strErr = Description
         Return Code
     End Function

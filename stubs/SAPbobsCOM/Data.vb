@@ -240,17 +240,6 @@ Public Class BusinessPartners
             Return r("CardName")
         End Get
     End Property
-    ''' <summary>"C" customer, "S" supplier.</summary>
-    Public ReadOnly Property CardType As String
-        Get
-            Return r("CardType")
-        End Get
-    End Property
-    Public ReadOnly Property GroupCode As Integer
-        Get
-            Return r("GroupCode")
-        End Get
-    End Property
     Public ReadOnly Property FederalTaxID As String
         Get
             Return r("LicTradNum")
@@ -293,18 +282,6 @@ Public Class Users
     Public Function GetByKey(ByVal UserSignature As Integer) As Boolean
         Return r.Load("USERID", UserSignature)
     End Function
-
-    Public ReadOnly Property UserCode As String
-        Get
-            Return r("USER_CODE")
-        End Get
-    End Property
-
-    Public ReadOnly Property UserName As String
-        Get
-            Return r("U_NAME")
-        End Get
-    End Property
 End Class
 
 Public Class UserTables
@@ -363,20 +340,6 @@ Public Class UserTable
         Catch ex As Exception
             Return objCompany.Fail(-21, ex.Message)
         End Try
-        Return 0
-    End Function
-
-    Public Function Update() As Integer
-        Try
-            If r.Update("Code") = 0 Then Return objCompany.Fail(-22, "Record " & Code & " not found in " & r.Table)
-        Catch ex As Exception
-            Return objCompany.Fail(-21, ex.Message)
-        End Try
-        Return 0
-    End Function
-
-    Public Function Remove() As Integer
-        If r.Db.Execute("DELETE FROM " & DbRow.Q(r.Table) & " WHERE Code = ?", Code) = 0 Then Return objCompany.Fail(-22, "Record " & Code & " not found in " & r.Table)
         Return 0
     End Function
 End Class

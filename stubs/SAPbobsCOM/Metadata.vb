@@ -47,14 +47,12 @@ Public Class UserTablesMD
     End Function
 End Class
 
-''' <summary>Valid values of a field being defined: the current entry; Add keeps it and starts the next.</summary>
+''' <summary>Valid values of a field being defined: the current entry; Add starts the next.</summary>
 Public Class ValidValuesMD
-    Friend ReadOnly lstDone As New List(Of String())
     Public Property Value As String = ""
     Public Property Description As String = ""
 
     Public Sub Add()
-        lstDone.Add(New String() {Value, Description})
         Value = ""
         Description = ""
     End Sub
@@ -79,7 +77,7 @@ Public Class UserFieldsMD
         objCompany = Company
     End Sub
 
-    ''' <summary>Adds the column (numbers NUMERIC, dates DATE, else TEXT, with DefaultValue); an existing one fails.</summary>
+    ''' <summary>Adds the column (numbers NUMERIC, dates DATE, else TEXT); an existing one fails.</summary>
     Public Function Add() As Integer
         Dim db As StubDatabase = objCompany.Database
         Dim strTable As String = TableName.TrimStart("@"c)
@@ -88,8 +86,6 @@ Public Class UserFieldsMD
         If Not Regex.IsMatch(Name, "^\w+$") Then Return objCompany.Fail(-41, "Invalid field name " & Name)
         If db.Columns(strTable).Contains("U_" & Name, StringComparer.OrdinalIgnoreCase) Then Return objCompany.Fail(-42, "Field U_" & Name & " already exists in " & strTable)
         Dim strType As String = If(Type = BoFieldTypes.db_Numeric OrElse Type = BoFieldTypes.db_Float, "NUMERIC", If(Type = BoFieldTypes.db_Date, "DATE", "TEXT"))
-        ' SQLite takes no parameter in a column's DEFAULT: the value goes in as an escaped literal.
-        If DefaultValue <> "" Then strType &= " DEFAULT '" & DefaultValue.Replace("'", "''") & "'"
         db.Execute("ALTER TABLE " & DbRow.Q(strTable) & " ADD COLUMN " & DbRow.Q("U_" & Name) & " " & strType)
         Return 0
     End Function

@@ -13,12 +13,6 @@ Public Class StubDatabase
         strFile = FileName
     End Sub
 
-    Public ReadOnly Property FileName As String
-        Get
-            Return strFile
-        End Get
-    End Property
-
     ''' <summary>Runs a query; values are bound to the ? placeholders in order.</summary>
     Public Function Query(ByVal Sql As String, ParamArray Values() As Object) As DataTable
         Using con = Open(), cmd = MakeCommand(con, Sql, Values)
@@ -84,8 +78,6 @@ Public Class StubDatabase
                                                                     intTop = CInt(m.Groups(2).Value)
                                                                     Return m.Groups(1).Value
                                                                 End Function, RegexOptions.IgnoreCase)
-            p = Regex.Replace(p, "\bisnull\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
-            p = Regex.Replace(p, "\bgetdate\s*\(\s*\)", "date('now')", RegexOptions.IgnoreCase)
             parts(i) = p
         Next
         Dim res As String = String.Join("'", parts).TrimEnd().TrimEnd(";"c)
