@@ -122,7 +122,7 @@ Partial Public Class Application
                               Optional Row As Integer = -1, Optional Success As Boolean = True, Optional CflUID As String = "",
                               Optional Selected As DataTable = Nothing) As Boolean
         If Not Passes(t, f.TypeEx) Then Return True
-        Dim e As New SAPbouiCOM.ItemEvent With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .FormMode = f.Mode, .ItemUID = ItemUID,
+        Dim e As New SAPbouiCOM.ItemEvent With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .ItemUID = ItemUID,
             .ColUID = ColUID, .Row = Row, .EventType = t, .BeforeAction = Before, .ActionSuccess = Not Before AndAlso Success,
             .ItemChanged = t = BoEventTypes.et_VALIDATE, .ChooseFromListUID = CflUID, .SelectedObjects = Selected}, b As Boolean = True
         Guard("ItemEvent", Sub() RaiseEvent ItemEvent(f.UniqueID, e, b))
@@ -307,10 +307,6 @@ Public Class EventFilter
     Public Sub AddEx(FormType As String)
         Put(FormType)
     End Sub
-
-    Public Sub Add(FormType As Integer)
-        Put(CStr(FormType))
-    End Sub
 End Class
 #End Region
 
@@ -327,8 +323,8 @@ End Interface
 ''' <summary>SelectedObjects: the rows picked in a choose-from-list (after-action; Nothing when none was picked).</summary>
 Public Class ItemEvent
     Implements ChooseFromListEvent
-    Public FormUID, FormTypeEx, ItemUID, ColUID As String, Row, CharPressed As Integer, FormMode As BoFormMode
-    Public EventType As BoEventTypes, BeforeAction, ActionSuccess, InnerEvent, ItemChanged As Boolean
+    Public FormUID, FormTypeEx, ItemUID, ColUID As String, Row As Integer
+    Public EventType As BoEventTypes, BeforeAction, ActionSuccess, ItemChanged As Boolean
     Public Property ChooseFromListUID As String Implements IChooseFromListEvent.ChooseFromListUID
     Public Property SelectedObjects As DataTable Implements IChooseFromListEvent.SelectedObjects
 
@@ -340,7 +336,7 @@ Public Class ItemEvent
 End Class
 
 Public Class MenuEvent
-    Public MenuUID As String, BeforeAction, InnerEvent As Boolean
+    Public MenuUID As String, BeforeAction As Boolean
 End Class
 
 Public Class BusinessObjectInfo

@@ -3,7 +3,7 @@
 Imports System.Xml.Linq
 
 Public Class FormCreationParams
-    Public FormType, UniqueID, XmlData, ObjectType As String, BorderStyle, Modality As Integer
+    Public FormType, UniqueID, XmlData As String
 End Class
 
 Public Class Forms
@@ -29,7 +29,7 @@ Public Class Forms
 
     Public Function AddEx(p As FormCreationParams) As Form
         If Not String.IsNullOrEmpty(p.XmlData) Then Return Batch.Load(objApp, p.XmlData, p.UniqueID, p.FormType)(0)
-        Return Put(New Form(objApp, p.UniqueID, p.FormType, False) With {.ObjectType = If(p.ObjectType, "")})
+        Return Put(New Form(objApp, p.UniqueID, p.FormType, False))
     End Function
 End Class
 
