@@ -21,9 +21,10 @@ Friend Module Batch
     End Function
 
     Private Function ItemType(s As String) As BoFormItemTypes
-        Dim m = Text.RegularExpressions.Regex.Match("edit=16,extedit=118,static=8,button=4,combo=113,check=121,folder=99,matrix=127,grid=128," &
-                                                    "picture=117,rectangle=100,link=116", "\b" & Text.RegularExpressions.Regex.Escape(s.ToLower()) & "=(\d+)")
-        Return E(Of BoFormItemTypes)(If(m.Success, m.Groups(1).Value, s))
+        Dim m = Text.RegularExpressions.Regex.Match("edit=16,static=8,button=4,combo=113,check=121,folder=99,matrix=127,grid=128,picture=117",
+                                                    "\b" & Text.RegularExpressions.Regex.Escape(s.ToLower()) & "=(\d+)")
+        If Not m.Success Then Throw New Exception("Unknown item type " & s)
+        Return CInt(m.Groups(1).Value)
     End Function
 
     ''' <summary>Adds the forms of the XML (uid and type may be given instead of the XML's); they open in front.</summary>
@@ -50,26 +51,14 @@ Friend Module Batch
                 For Each c As XmlElement In d.SelectNodes("Columns/Column")
                     t.Columns.Add(A(c, "Uid"), E(Of BoFieldsType)(A(c, "Type", "ft_AlphaNumeric")), N(c, "MaxLength"))
                 Next
-                If d.SelectSingleNode("Query") IsNot Nothing Then t.ExecuteQuery(d.SelectSingleNode("Query").InnerText)
             Next
             For Each c As XmlElement In fn.SelectNodes("ChooseFromListCollection/action/ChooseFromList")
-                Dim cfl As New ChooseFromList With {.UniqueID = A(c, "UniqueID"), .ObjectType = A(c, "ObjectType"), .MultiSelection = B(c, "MultiSelection", False)}
-                Dim cs As New Conditions
-                For Each x As XmlElement In c.SelectNodes("conditions/condition")
-                    With cs.Add()
-                        .Alias = A(x, "alias") : .CondVal = A(x, "cond_value") : .CondEndVal = A(x, "cond_end_val")
-                        .Operation = E(Of BoConditionOperation)(A(x, "operation", "co_EQUAL")) : .Relationship = E(Of BoConditionRelationship)(A(x, "relationship", "cr_AND"))
-                        .BracketOpenNum = N(x, "bracket_open_num") : .BracketCloseNum = N(x, "bracket_close_num")
-                    End With
-                Next
-                cfl.SetConditions(cs)
-                f.ChooseFromLists.lst.Add(cfl)
+                f.ChooseFromLists.lst.Add(New ChooseFromList With {.UniqueID = A(c, "UniqueID"), .ObjectType = A(c, "ObjectType")})
             Next
             For Each x As XmlElement In fn.SelectNodes("items/action/item")
                 Dim i = f.Items.Add(A(x, "uid"), ItemType(A(x, "type")))
                 i.Left = N(x, "left") : i.Top = N(x, "top") : i.Width = N(x, "width", 80) : i.Height = N(x, "height", 14)
                 i.Visible = B(x, "visible", True) : i.Enabled = B(x, "enabled", True) : i.FromPane = N(x, "from_pane") : i.ToPane = N(x, "to_pane")
-                i.LinkTo = A(x, "linkto") : i.Description = A(x, "description")
                 Dim sp As XmlElement = x.SelectSingleNode("specific")
                 If sp IsNot Nothing Then Specific(f, i.objSpec, sp)
             Next
@@ -88,12 +77,6 @@ Friend Module Batch
         If d IsNot Nothing AndAlso B(d, "databound", False) Then db.SetBound(True, A(d, "table"), A(d, "alias"))
     End Sub
 
-    Private Sub Values(v As ValidValues, e As XmlElement)
-        For Each x As XmlElement In e.SelectNodes("ValidValues/action/ValidValue")
-            v.Add(A(x, "value"), A(x, "description"))
-        Next
-    End Sub
-
     Private Sub Specific(f As Form, s As ItemSpecific, sp As XmlElement)
         Bind(s.DataBind, sp)
         Dim strCap = A(sp, "caption")
@@ -104,12 +87,7 @@ Friend Module Batch
         ElseIf TypeOf s Is StaticText Then
             CType(s, StaticText).Caption = strCap
         ElseIf TypeOf s Is Button Then
-            With CType(s, Button)
-                .Caption = strCap : .Image = A(sp, "image") : .ChooseFromListUID = A(sp, "ChooseFromListUID")
-                .Type = If(.Image <> "", BoButtonTypes.bt_Image, BoButtonTypes.bt_Caption)
-            End With
-        ElseIf TypeOf s Is ComboBox Then
-            Values(CType(s, ComboBox).ValidValues, sp)
+            CType(s, Button).Caption = strCap
         ElseIf TypeOf s Is CheckBox Then
             With CType(s, CheckBox)
                 .Caption = strCap : .ValOn = A(sp, "val_on", "Y") : .ValOff = A(sp, "val_off", "N")
@@ -125,11 +103,8 @@ Friend Module Batch
             m.NewLine = B(sp, "newline", False)
             For Each x As XmlElement In sp.SelectNodes("columns/action/column")
                 Dim c = m.Columns.Add(A(x, "uid"), ItemType(A(x, "type", "edit")))
-                c.TitleObject.Caption = A(x, "title") : c.Editable = B(x, "editable", True) : c.Visible = B(x, "visible", True)
-                c.Width = N(x, "width", 40) : c.Description = A(x, "description")
-                c.ChooseFromListUID = A(x, "ChooseFromListUID") : c.ChooseFromListAlias = A(x, "ChooseFromListAlias")
+                c.TitleObject.Caption = A(x, "title") : c.Editable = B(x, "editable", True)
                 Bind(c.DataBind, x)
-                Values(c.ValidValues, x)
             Next
         End If
     End Sub

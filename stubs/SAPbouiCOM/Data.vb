@@ -197,9 +197,9 @@ Public Class ChooseFromLists
     End Function
 End Class
 
-''' <summary>A list over a business object's table: 2 business partners (OCRD), 4 items (OITM), or a user object.</summary>
+''' <summary>A list over business partners (object type 2, OCRD), one row picked.</summary>
 Public Class ChooseFromList
-    Public UniqueID, ObjectType As String, MultiSelection As Boolean
+    Public UniqueID, ObjectType As String
     Private objConds As New Conditions
 
     Public Function GetConditions() As Conditions
@@ -210,35 +210,21 @@ Public Class ChooseFromList
         objConds = If(Conditions Is Nothing, New Conditions, Conditions.Copy())
     End Sub
 
-    Friend Function Pick(App As Application, Keys As List(Of String)) As DataTable
-        Dim db = App.Db, strT As String = "OCRD", strK As String = "CardCode", strW As String = "", vals As New List(Of Object), res As System.Data.DataTable = Nothing
-        If Keys.Count > 1 AndAlso Not MultiSelection Then Throw New Exception(UniqueID & " picks one row only")
-        If ObjectType = "4" Then
-            strT = "OITM" : strK = "ItemCode"
-        ElseIf ObjectType <> "2" Then
-            Dim u = db.Query("SELECT TableName FROM OUDO WHERE Code = ?", ObjectType)
-            If u.Rows.Count = 0 Then Throw New Exception("Unknown object type " & ObjectType & " in " & UniqueID)
-            strT = "@" & CStr(u.Rows(0)(0)).TrimStart("@"c) : strK = "Code"
-        End If
-        Dim cols = db.Columns(strT), ops = {"=", "=", "<>", ">", "<", ">=", "<=", "LIKE", "LIKE"}
-        For i As Integer = 0 To objConds.lst.Count - 1
-            Dim c = objConds.lst(i)
+    ''' <summary>The partner with this key if the conditions (each an equality, joined by AND) let it through.</summary>
+    Friend Function Pick(App As Application, Key As String) As DataTable
+        If ObjectType <> "2" Then Throw New Exception("Unknown object type " & ObjectType & " in " & UniqueID)
+        Dim db = App.Db, cols = db.Columns("OCRD"), vals As New List(Of Object) From {Key}
+        For Each c In objConds.lst
             If Not cols.Contains(c.Alias, StringComparer.OrdinalIgnoreCase) Then Throw New Exception("Invalid condition alias " & c.Alias)
-            strW &= New String("("c, c.BracketOpenNum) & """" & c.Alias & """ " & ops(c.Operation) & " ?" & New String(")"c, c.BracketCloseNum) &
-                If(i = objConds.lst.Count - 1, "", If(c.Relationship = BoConditionRelationship.cr_OR, " OR ", " AND "))
-            vals.Add(If(c.Operation = BoConditionOperation.co_CONTAIN, "%", "") & c.CondVal & If(ops(c.Operation) = "LIKE", "%", ""))
+            vals.Add(c.CondVal)
         Next
-        For Each k In Keys
-            Dim q = db.Query("SELECT * FROM """ & strT & """ WHERE """ & strK & """ = ?" & If(strW = "", "", " AND (" & strW & ")"), {CObj(k)}.Concat(vals).ToArray())
-            If q.Rows.Count = 0 Then
-                Application.Say("[not in the list " & UniqueID & ": " & k & "]")
-            ElseIf res Is Nothing Then
-                res = q
-            Else
-                res.ImportRow(q.Rows(0))
-            End If
-        Next
-        Return If(res Is Nothing, Nothing, New DataTable(App, UniqueID) With {.dt = res})
+        Dim strW = String.Join(" AND ", objConds.lst.Select(Function(c) New String("("c, c.BracketOpenNum) & """" & c.Alias & """ = ?" & New String(")"c, c.BracketCloseNum)))
+        Dim q = db.Query("SELECT * FROM OCRD WHERE CardCode = ?" & If(strW = "", "", " AND (" & strW & ")"), vals.ToArray())
+        If q.Rows.Count = 0 Then
+            If Key <> "" Then Application.Say("[not in the list " & UniqueID & ": " & Key & "]")
+            Return Nothing
+        End If
+        Return New DataTable(App, UniqueID) With {.dt = q}
     End Function
 End Class
 
@@ -259,10 +245,9 @@ Public Class Conditions
     End Function
 End Class
 
-''' <summary>Relationship joins the condition to the next one (AND unless cr_OR).</summary>
 Public Class Condition
-    Public [Alias] As String = "", CondVal As String = "", CondEndVal As String = "", Operation As BoConditionOperation = BoConditionOperation.co_EQUAL
-    Public BracketOpenNum, BracketCloseNum As Integer, Relationship As BoConditionRelationship
+    Public [Alias] As String = "", CondVal As String = "", Operation As BoConditionOperation = BoConditionOperation.co_EQUAL
+    Public BracketOpenNum, BracketCloseNum As Integer
 
     Friend Function Copy() As Object
         Return MemberwiseClone()

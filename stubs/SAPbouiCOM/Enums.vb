@@ -37,20 +37,7 @@ Public Enum BoButtonTypes
     bt_Image
 End Enum
 Public Enum BoConditionOperation
-    co_NONE
     co_EQUAL
-    co_NOT_EQUAL
-    co_GRATER_THAN
-    co_LESS_THAN
-    co_GRATER_EQUAL
-    co_LESS_EQUAL
-    co_START
-    co_CONTAIN
-End Enum
-Public Enum BoConditionRelationship
-    cr_NONE
-    cr_AND
-    cr_OR
 End Enum
 Public Enum BoCreatableObjectType
     cot_MenuCreationParams
@@ -61,11 +48,8 @@ Public Enum BoFormItemTypes
     it_STATIC = 8
     it_EDIT = 16
     it_FOLDER = 99
-    it_RECTANGLE = 100
     it_COMBO_BOX = 113
-    it_LINKED_BUTTON = 116
     it_PICTURE = 117
-    it_EXTEDIT = 118
     it_CHECK_BOX = 121
     it_MATRIX = 127
     it_GRID = 128

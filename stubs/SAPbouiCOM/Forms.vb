@@ -328,12 +328,12 @@ End Class
 Public Class Item
     Friend objForm As Form, objSpec As ItemSpecific
     Public ReadOnly UniqueID As String, Type As BoFormItemTypes
-    Public Left, Top, Width, Height, FromPane, ToPane As Integer, Visible As Boolean = True, Enabled As Boolean = True, LinkTo As String = "", Description As String = ""
+    Public Left, Top, Width, Height, FromPane, ToPane As Integer, Visible As Boolean = True, Enabled As Boolean = True, LinkTo As String = ""
 
     Friend Sub New(f As Form, UID As String, t As BoFormItemTypes)
         objForm = f : UniqueID = UID : Type = t
         Select Case t
-            Case BoFormItemTypes.it_EDIT, BoFormItemTypes.it_EXTEDIT : objSpec = New EditText
+            Case BoFormItemTypes.it_EDIT : objSpec = New EditText
             Case BoFormItemTypes.it_BUTTON : objSpec = New Button
             Case BoFormItemTypes.it_COMBO_BOX : objSpec = New ComboBox
             Case BoFormItemTypes.it_CHECK_BOX : objSpec = New CheckBox
@@ -346,8 +346,7 @@ Public Class Item
         objSpec.objItem = Me
     End Sub
 
-    ''' <summary>EditText, StaticText (also rectangles and links), Button, ComboBox, CheckBox, Folder, PictureBox,
-    ''' Matrix or Grid.</summary>
+    ''' <summary>EditText, StaticText, Button, ComboBox, CheckBox, Folder, PictureBox, Matrix or Grid.</summary>
     Public ReadOnly Property Specific As Object
         Get
             Return objSpec

@@ -60,7 +60,7 @@ Partial Public Class Application
                 Case "set" : SetItem(f, f.Items.Item(Arg(1)), Rest(2))
                 Case "cell" : SetCell(f, f.Items.Item(Arg(1)), Arg(2), CInt(Arg(3)), Rest(4))
                 Case "press" : f.Press(f.Items.Item(Arg(1)))
-                Case "cfl" : Pick(f, f.Items.Item(Arg(1)), a.Skip(2).ToList())
+                Case "cfl" : Pick(f, f.Items.Item(Arg(1)), Arg(2))
                 Case "select"
                     Dim g As Grid = f.Items.Item(Arg(1)).Specific
                     g.Rows.SelectedRows.Clear()
@@ -144,7 +144,7 @@ Partial Public Class Application
         CheckUsable(f, i)
         If TypeOf i.objSpec Is Matrix Then
             Dim c = CType(i.objSpec, Matrix).Columns.Item(ColUID)
-            If Not c.Editable OrElse Not c.Visible Then Throw New Exception("Column " & ColUID & " is not editable")
+            If Not c.Editable Then Throw New Exception("Column " & ColUID & " is not editable")
             CType(i.objSpec, Matrix).SetCell(c, Row, Value)
         Else
             Dim g As Grid = i.objSpec, intCol = g.DataTable.dt.Columns.IndexOf(g.DataTable.Col(ColUID))
@@ -154,17 +154,16 @@ Partial Public Class Application
         f.Leave(i.UniqueID, ColUID, Row)
     End Sub
 
-    Private Sub Pick(f As Form, i As Item, Keys As List(Of String))
+    Private Sub Pick(f As Form, i As Item, Key As String)
         CheckUsable(f, i)
-        Dim strCfl As String = CallByName(i.objSpec, "ChooseFromListUID", CallType.Get)
-        If strCfl = "" Then Throw New Exception("Item " & i.UniqueID & " has no choose-from-list")
-        Dim cfl = f.ChooseFromLists.Item(strCfl)
+        Dim e = TryCast(i.objSpec, EditText)
+        If e Is Nothing OrElse e.ChooseFromListUID = "" Then Throw New Exception("Item " & i.UniqueID & " has no choose-from-list")
+        Dim strCfl = e.ChooseFromListUID, cfl = f.ChooseFromLists.Item(strCfl)
         If Not RaiseItem(f, BoEventTypes.et_CHOOSE_FROM_LIST, True, i.UniqueID, CflUID:=strCfl) Then Exit Sub
-        Dim dt = cfl.Pick(Me, Keys)
+        Dim dt = cfl.Pick(Me, Key)
         If f.boolClosed Then Exit Sub
         RaiseItem(f, BoEventTypes.et_CHOOSE_FROM_LIST, False, i.UniqueID, Success:=dt IsNot Nothing, CflUID:=strCfl, Selected:=dt)
-        Dim e = TryCast(i.objSpec, EditText)
-        If dt IsNot Nothing AndAlso e IsNot Nothing AndAlso e.ChooseFromListAlias <> "" AndAlso Not f.boolClosed Then
+        If dt IsNot Nothing AndAlso e.ChooseFromListAlias <> "" AndAlso Not f.boolClosed Then
             e.SetRaw(CStr(dt.GetValue(e.ChooseFromListAlias, 0))) : f.Leave(i.UniqueID)
         End If
     End Sub

@@ -66,7 +66,7 @@ End Class
 
 Public Class Button
     Inherits ItemSpecific
-    Public Caption As String = "", Type As BoButtonTypes, Image As String = "", ChooseFromListUID As String = ""
+    Public Caption As String = "", Type As BoButtonTypes, Image As String = ""
 
     Friend Overrides Function Show() As String
         Return If(Type = BoButtonTypes.bt_Image, "[image " & IO.Path.GetFileName(Image) & "]", Caption)
@@ -273,7 +273,7 @@ End Class
 Public Class Column
     Friend objMatrix As Matrix
     Public ReadOnly UniqueID As String, Type As BoFormItemTypes, DataBind As New DataBind, TitleObject As ColumnTitle, Cells As Cells, ValidValues As New ValidValues
-    Public Editable As Boolean = True, Visible As Boolean = True, Description As String = "", Width As Integer, ChooseFromListUID As String = "", ChooseFromListAlias As String = ""
+    Public Editable As Boolean = True
 
     Friend Sub New(m As Matrix, UID As String, t As BoFormItemTypes)
         objMatrix = m : UniqueID = UID : Type = t : TitleObject = New ColumnTitle With {.objCol = Me} : Cells = New Cells With {.objCol = Me}
