@@ -124,7 +124,7 @@ Partial Public Class Application
         If Not Passes(t, f.TypeEx) Then Return True
         Dim e As New SAPbouiCOM.ItemEvent With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .ItemUID = ItemUID,
             .ColUID = ColUID, .Row = Row, .EventType = t, .BeforeAction = Before, .ActionSuccess = Not Before AndAlso Success,
-            .ItemChanged = t = BoEventTypes.et_VALIDATE, .ChooseFromListUID = CflUID, .SelectedObjects = Selected}, b As Boolean = True
+            .ChooseFromListUID = CflUID, .SelectedObjects = Selected}, b As Boolean = True
         Guard("ItemEvent", Sub() RaiseEvent ItemEvent(f.UniqueID, e, b))
         Return b OrElse Not Before
     End Function
@@ -324,7 +324,7 @@ End Interface
 Public Class ItemEvent
     Implements ChooseFromListEvent
     Public FormUID, FormTypeEx, ItemUID, ColUID As String, Row As Integer
-    Public EventType As BoEventTypes, BeforeAction, ActionSuccess, ItemChanged As Boolean
+    Public EventType As BoEventTypes, BeforeAction, ActionSuccess As Boolean
     Public Property ChooseFromListUID As String Implements IChooseFromListEvent.ChooseFromListUID
     Public Property SelectedObjects As DataTable Implements IChooseFromListEvent.SelectedObjects
 

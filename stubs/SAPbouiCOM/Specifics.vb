@@ -102,13 +102,7 @@ End Class
 
 Public Class ComboBox
     Inherits ItemSpecific
-    Private objOwn As New ValidValues
-
-    Public ReadOnly Property ValidValues As ValidValues
-        Get
-            Return If(objCol Is Nothing, objOwn, objCol.ValidValues)
-        End Get
-    End Property
+    Public ReadOnly Property ValidValues As New ValidValues
 
     Public ReadOnly Property Value As String
         Get
@@ -272,7 +266,7 @@ End Class
 
 Public Class Column
     Friend objMatrix As Matrix
-    Public ReadOnly UniqueID As String, Type As BoFormItemTypes, DataBind As New DataBind, TitleObject As ColumnTitle, Cells As Cells, ValidValues As New ValidValues
+    Public ReadOnly UniqueID As String, Type As BoFormItemTypes, DataBind As New DataBind, TitleObject As ColumnTitle, Cells As Cells
     Public Editable As Boolean = True
 
     Friend Sub New(m As Matrix, UID As String, t As BoFormItemTypes)
@@ -308,8 +302,7 @@ Public Class Cell
 
     Public ReadOnly Property Specific As Object
         Get
-            Dim s As ItemSpecific = If(objCol.Type = BoFormItemTypes.it_CHECK_BOX, New CheckBox,
-                If(objCol.Type = BoFormItemTypes.it_COMBO_BOX, CType(New ComboBox, ItemSpecific), New EditText))
+            Dim s As ItemSpecific = If(objCol.Type = BoFormItemTypes.it_CHECK_BOX, New CheckBox, CType(New EditText, ItemSpecific))
             s.objItem = objCol.objMatrix.objItem : s.objCol = objCol : s.intRow = intRow
             Return s
         End Get
