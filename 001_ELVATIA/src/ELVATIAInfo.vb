@@ -218,7 +218,7 @@ Public Class ELVATIAInfo
 
     ''' <summary>
     ''' Identity of the queried company, person or account. Equality looks only at IDType,
-    ''' EntityID and CountryCode. Bank fields, QueryValue and names are ignored.
+    ''' EntityID, the bank fields and CountryCode. QueryValue and names are ignored.
     ''' </summary>
     Public Class ELVATIAIdentityInfo
         Implements IEquatable(Of ELVATIAIdentityInfo)
@@ -251,8 +251,8 @@ Public Class ELVATIAInfo
         End Sub
 
         ''' <summary>
-        ''' Only for itBankAccount. EntityID stays Nothing, so Equals compares these by type and
-        ''' country alone.
+        ''' Only for itBankAccount. EntityID stays Nothing, so Equals compares these by type, bank
+        ''' fields and country.
         ''' </summary>
         Public Sub New(ByVal IDType As IDTypes, ByVal BankID As String, ByVal BankBranch As String, ByVal BankAccount As String, ByVal CountryCode As String)
             If IDType <> IDTypes.itBankAccount Then
@@ -342,13 +342,13 @@ Public Class ELVATIAInfo
         End Property
 
         ''' <summary>
-        ''' VB string "=" treats Nothing and "" as equal. So two bank-account identities, whose
-        ''' EntityID is Nothing, compare equal when their type and country match.
+        ''' VB string "=" treats Nothing and "" as equal, so an unset field equals an empty one.
         ''' </summary>
         Public Overloads Function Equals(other As ELVATIAIdentityInfo) As Boolean Implements IEquatable(Of ELVATIAIdentityInfo).Equals
-            'For now will check that IDTYpe, EntityID and CountryCode are the same
+            'For now will check that IDTYpe, EntityID, the bank fields and CountryCode are the same
             If eIDType = other.IDType And _
                 strEntityID = other.EntityID And _
+                strBankID = other.BankID And strBankBranch = other.BankBranch And strBankAccount = other.BankAccount And _
                 strCountryCode = other.CountryCode Then
                 Return True
             End If
@@ -386,9 +386,9 @@ Public Class ELVATIAInfo
                 Dim strCountryCode As String = Element.SelectSingleNode("CCODE").InnerText
 
                 If eIDType = IDTypes.itBankAccount Then
-                    Dim strBankID = Element.SelectSingleNode("ID").InnerText
-                    Dim strBankBranch = Element.SelectSingleNode("ID").InnerText
-                    Dim strBankAccount = Element.SelectSingleNode("ID").InnerText
+                    Dim strBankID = Element.SelectSingleNode("BANK").InnerText
+                    Dim strBankBranch = Element.SelectSingleNode("BRANCH").InnerText
+                    Dim strBankAccount = Element.SelectSingleNode("ACCOUNT").InnerText
 
                     objRes = New ELVATIAIdentityInfo(eIDType, strBankID, strBankBranch, strBankAccount, strCountryCode)
                 Else

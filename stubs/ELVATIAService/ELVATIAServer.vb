@@ -88,8 +88,9 @@ Public Class ELVATIAServer
     End Sub
 
     ''' <summary>
-    ''' The RECORD for a REQUEST: the identity (IDTYPE 0 bank account, 3 company) and one RES_BLOCK per
-    ''' RES_BLOCK_ID asked for; a block that can't be answered is an error block.
+    ''' The RECORD for a REQUEST: the identity (IDTYPE 0 bank account, with its BANK, BRANCH and ACCOUNT;
+    ''' 3 company) and one RES_BLOCK per RES_BLOCK_ID asked for; a block that can't be answered is an
+    ''' error block.
     ''' </summary>
     Private Function Answer(ByVal elReq As XmlElement, ByRef strLog As String) As String
         Dim strType As String = elReq.GetAttribute("IDTYPE")
@@ -108,6 +109,7 @@ Public Class ELVATIAServer
         Add(elRec, "IDTYPE", strType)
         Add(elRec, "CCODE", elReq.GetAttribute("CCODE"))
         Add(elRec, "ID", strID)
+        If strType = "0" Then Copy(elRec, elReq, "BANK", "BRANCH", "ACCOUNT")
         Dim elBlocks As XmlElement = Add(elRec, "RES_BLOCKS")
         strLog = "IDTYPE " & strType & " ID " & strID & ":"
 

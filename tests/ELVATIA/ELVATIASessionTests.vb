@@ -42,6 +42,13 @@ Public Class ELVATIASessionTests
     End Sub
 
     <Fact>
+    Public Sub BankAccountReplyKeepsItsBankBranchAndAccount()
+        Dim objInfo = Query(New ELVATIAInfo.ELVATIAIdentityInfo(ELVATIAInfo.IDTypes.itBankAccount, "10", "800", "654321", "IL"), ELVATIASession.ELVATIAServiceTypes.bstBankAccountInfo)
+        Assert.True(objInfo.Valid, objInfo.ErrorMsg)
+        Assert.Equal({"10", "800", "654321"}, {objInfo.IdentityInfo.BankID, objInfo.IdentityInfo.BankBranch, objInfo.IdentityInfo.BankAccount})
+    End Sub
+
+    <Fact>
     Public Sub UnknownCompanyGivesServiceError()
         Dim objInfo = Query(New ELVATIAInfo.ELVATIAIdentityInfo(ELVATIAInfo.IDTypes.itCompID, "599999999", "IL"), ALL)
         Assert.False(objInfo.Valid)
