@@ -94,6 +94,7 @@ Public Class BDIBPForm
                     objOCRD.DefaultBranch <> objSboDS.GetValue("DflBranch", 0) Then
                         _boolIsFrozen = True
                     End If
+                    If System.Runtime.InteropServices.Marshal.IsComObject(objOCRD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objOCRD)
                 Else
                     ' OnUpdateCard runs only when the flag was raised and the update
                     ' succeeded. The flag is cleared first so a later update cannot reuse it.

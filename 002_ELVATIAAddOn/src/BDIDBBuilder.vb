@@ -82,8 +82,10 @@ Module BDIDBBuilder
                                New KeyValuePair(Of String, String)("COR_ELVATIA_DOCBEHAVIOR", "COR_ELVATIA_DOCBEHAVIOR")}, _
                               False, False, False, False, False, False, False, True)
             End If
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUserObjectMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserObjectMD)
 
-            ' Rows that exist already are refused by UserTable.Add and stay as they are.
+            ' Rows that exist already are refused by UserTable.Add and stay as they are; any other
+            ' refusal throws.
             AddDocType(Company, "23", "הצעת מחיר", "149")
             AddDocType(Company, "17", "הזמנת לקוח", "139")
             AddDocType(Company, "15", "תעודת משלוח", "140")
@@ -161,6 +163,7 @@ Module BDIDBBuilder
                     If System.Runtime.InteropServices.Marshal.IsComObject(oUserTables) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTables)
                     Return
                 Else
+                    If System.Runtime.InteropServices.Marshal.IsComObject(oUserTables) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTables)
                     Return
                 End If
             End If
@@ -301,7 +304,7 @@ Module BDIDBBuilder
 
             oUserObjectMD.Code = Code
             oUserObjectMD.Name = Name
-            oUserObjectMD.TableName = Name
+            oUserObjectMD.TableName = TableName
             oUserObjectMD.ObjectType = type
 
             'Child Tables
@@ -359,7 +362,7 @@ Module BDIDBBuilder
         TblTypes.Name = Name
         TblTypes.UserFields.Fields.Item("U_FormType").Value = FormType
 
-        TblTypes.Add()
+        If TblTypes.Add() <> 0 AndAlso Not TblTypes.GetByKey(Code) Then Throw New Exception(Company.GetLastErrorDescription)
 
     End Sub
 

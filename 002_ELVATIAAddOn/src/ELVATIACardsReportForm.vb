@@ -204,6 +204,7 @@ Public Class ELVATIACardsReportForm
             Return True
 
         Catch ex As Exception
+            strError = ex.Message
         End Try
     End Function
 
@@ -253,8 +254,8 @@ Public Class ELVATIACardsReportForm
 
                     For n As Integer = 0 To strCards.Length - 1
                         objResult = BPActions.GetELVATIAInfo(strCards(n), True, boolForceUpdate)
+                        dt.Rows.Add()
                         If Not IsNothing(objResult) Then
-                            dt.Rows.Add()
                             objBP = objResult.BusinessPartner
                             objELVATIAInfo = objResult.Info
                             If Not IsNothing(objBP) Then
@@ -296,6 +297,7 @@ Public Class ELVATIACardsReportForm
                         pb.Value = n
                     Next
                 Catch ex As Exception
+                    objSBOApp.StatusBar.SetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
                 Finally
                     If Not IsNothing(Me.objSBOForm) Then
                         If Not IsNothing(pb) Then

@@ -165,6 +165,7 @@ Public Class ELVATIACardsReportSettingsForm
             Me.objSBOForm.Mode = SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
             Return True
         Catch ex As Exception
+            strError = ex.Message
             Return False
         End Try
     End Function

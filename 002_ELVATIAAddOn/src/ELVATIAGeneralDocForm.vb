@@ -105,8 +105,9 @@ Public Class ELVATIAGeneralDocForm
             Case "4", "54"
                 Select Case pVal.EventType
                     Case SAPbouiCOM.BoEventTypes.et_CHOOSE_FROM_LIST
-                        ' The client gives the chosen rows only after the choice.
-                        If pVal.BeforeAction Then Exit Select
+                        ' The client gives the chosen rows only after the choice, and none when the
+                        ' chooser is cancelled.
+                        If pVal.BeforeAction OrElse IsNothing(CType(pVal, SAPbouiCOM.IChooseFromListEvent).SelectedObjects) Then Exit Select
                         strCardCode = CType(pVal, SAPbouiCOM.IChooseFromListEvent).SelectedObjects.GetValue("CardCode", 0)
 
                         ' Only after the choice, and only for a non-empty code, the flag is

@@ -336,6 +336,7 @@ Partial Public Class ELVATIAQueryForm
                 End If
             End If
         Catch ex As Exception
+            objSBOApp.StatusBar.SetText(ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
         Finally
             objSBOForm.Freeze(False)
         End Try
