@@ -58,6 +58,7 @@ Class Action
             'return to function
             If Not TmpKey Is Nothing Then
                 ReturnValue = TmpKey.GetValue(ValueName)
+                TmpKey.Close()
             End If
         Catch ex As Exception
             ErrInfo = ex.Message
@@ -98,6 +99,7 @@ Class Action
                 objSubKey = mHivekey.CreateSubKey(SubKeyName)
             End If
             objSubKey.SetValue(ValueName, Value)
+            objSubKey.Close()
 
             WriteToRegistry = True
 
