@@ -496,7 +496,7 @@ Public MustInherit Class SBOAddOn
         ' to the active form as a browser event.
         If dicMenus.TryGetValue(strMenuUID, MenuHandler) Then
             If Not IsNothing(MenuHandler) Then
-                MenuHandler.DynamicInvoke(pVal, BubbleEvent)
+                MenuHandler.Invoke(pVal, BubbleEvent)
             End If
         Else
             strFormUID = objSBOApp.Forms.ActiveForm.UniqueID

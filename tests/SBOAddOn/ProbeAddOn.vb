@@ -5,6 +5,7 @@ Imports SBOAddOn
 Public Class ProbeAddOn
     Inherits SBOAddOn.SBOAddOn
     Public ReadOnly Clicks As New List(Of String), App As Application
+    Public CancelMenus As Boolean
 
     Public Sub New(Session As String)
         MyBase.New(Session, True)
@@ -35,6 +36,7 @@ Public Class ProbeAddOn
 
     Private Sub HandleMenu(ByRef pVal As MenuEvent, ByRef BubbleEvent As Boolean)
         Clicks.Add(pVal.MenuUID & " " & pVal.BeforeAction)
+        If CancelMenus Then BubbleEvent = False
     End Sub
 
     Protected Overrides Sub AddUserForms() : End Sub

@@ -45,6 +45,10 @@ Public Class SBOAddOnTests
         Assert.False(objAddOn.App.Menus.Exists("T_M2"))
         Play("menu T_M1")
         Assert.Equal({"T_M1 True", "T_M1 False"}, objAddOn.Clicks)
+        ' A handler that cancels the click stops it: no after-action event.
+        objAddOn.CancelMenus = True
+        Play("menu T_M1")
+        Assert.Equal({"T_M1 True", "T_M1 False", "T_M1 True"}, objAddOn.Clicks)
         Dim objForm = Open()
         Play("menu 1289")
         Assert.Equal({"betNext True", "betNext False"}, objForm.Log)
