@@ -149,8 +149,10 @@ Public Class SBOChooseFromList
                                 End If
                             Next
                             ' After this, dtCFL holds only the selected rows, and that is what the
-                            ' parent receives.
+                            ' parent receives. Sorted first, so the removal runs from the highest
+                            ' index down and no index shifts.
                             If Not IsNothing(intSelectedRows) Then
+                                Array.Sort(intSelectedRows)
                                 For intCheck = intSelectedRows.Length - 1 To 0 Step -1
                                     dtCFL.Rows.Remove(intSelectedRows(intCheck))
                                 Next

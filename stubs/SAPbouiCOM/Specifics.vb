@@ -275,11 +275,12 @@ Public Class Column
 End Class
 
 Public Class ColumnTitle
-    Friend objCol As Column
+    Friend objCol As Column, objGrid As Grid, strGridCol As String
     Public Caption As String = "", Sortable As Boolean
 
-    ''' <summary>Sorts a matrix's rows by the column (as numbers when every value is one).</summary>
+    ''' <summary>Sorts a matrix's rows by the column (as numbers when every value is one), or a grid's rows by its column.</summary>
     Public Sub Sort(SortType As BoGridSortType)
+        If objGrid IsNot Nothing Then objGrid.Sort(strGridCol, SortType)
         If objCol Is Nothing Then Exit Sub
         Dim m = objCol.objMatrix, u = objCol.UniqueID, d As Double
         Dim num = m.rows.All(Function(r) Double.TryParse(r(u), d))
@@ -315,11 +316,11 @@ Public Interface IGrid
     Function GetDataTableRowIndex(RowIndex As Integer) As Integer
 End Interface
 
-''' <summary>Shows a DataTable: grid row n (from 0) is the table's row n.</summary>
+''' <summary>Shows a DataTable: grid row n (from 0) is the table's row n, until a column's title sorts the grid.</summary>
 Public Class Grid
     Inherits ItemSpecific
     Implements IGrid
-    Private objDt As DataTable
+    Private objDt As DataTable, lstOrder As List(Of Integer)
     Public ReadOnly Columns As New GridColumns With {.objGrid = Me}, Rows As New GridRows With {.objGrid = Me}, CommonSetting As New CommonSetting
 
     Public Property DataTable As DataTable
@@ -327,13 +328,18 @@ Public Class Grid
             Return objDt
         End Get
         Set(v As DataTable)
-            objDt = v : Rows.SelectedRows.lst.Clear() : Columns.dic.Clear()
+            objDt = v : Rows.SelectedRows.lst.Clear() : Columns.dic.Clear() : lstOrder = Nothing
         End Set
     End Property
 
     Public Function GetDataTableRowIndex(RowIndex As Integer) As Integer Implements IGrid.GetDataTableRowIndex
-        Return RowIndex
+        Return If(lstOrder Is Nothing, RowIndex, lstOrder(RowIndex))
     End Function
+
+    Friend Sub Sort(Column As String, SortType As BoGridSortType)
+        Dim v As New System.Data.DataView(objDt.dt) With {.Sort = "[" & Column & "]" & If(SortType = BoGridSortType.gst_Ascending, "", " DESC")}
+        lstOrder = v.Cast(Of System.Data.DataRowView).Select(Function(r) objDt.dt.Rows.IndexOf(r.Row)).ToList()
+    End Sub
 End Class
 
 Public Class GridColumns
@@ -347,7 +353,7 @@ Public Class GridColumns
 
     Public Function Item(Index As Object) As GridColumn
         Dim strN As String = objGrid.DataTable.Col(Index).ColumnName
-        If Not dic.ContainsKey(strN) Then dic(strN) = New GridColumn With {.UniqueID = strN, .TitleObject = New ColumnTitle With {.Caption = strN}}
+        If Not dic.ContainsKey(strN) Then dic(strN) = New GridColumn With {.UniqueID = strN, .TitleObject = New ColumnTitle With {.Caption = strN, .objGrid = objGrid, .strGridCol = strN}}
         Return dic(strN)
     End Function
 End Class

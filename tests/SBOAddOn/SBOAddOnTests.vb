@@ -63,7 +63,11 @@ Public Class SBOAddOnTests
         Play("select 7 0 2", "press 1")
         objAddOn.OpenChooseFromList(objForm, "11", "SELECT CardCode FROM OCRD ORDER BY CardCode")
         Play("dblclick 7 RowsHeader 1")
-        Assert.Equal({"chosen 11: C001 C003", "chosen 11: C002"}, objForm.Log)
+        ' Sorted by code, descending: the shown rows 0 and 2 are S001 and C003.
+        objAddOn.OpenChooseFromList(objForm, "11", "SELECT CardCode FROM OCRD ORDER BY CardCode")
+        CType(objAddOn.App.Forms.ActiveForm.Items.Item("7").Specific, Grid).Columns.Item("CardCode").TitleObject.Sort(BoGridSortType.gst_Descending)
+        Play("select 7 0 2", "press 1")
+        Assert.Equal({"chosen 11: C001 C003", "chosen 11: C002", "chosen 11: C003 S001"}, objForm.Log)
     End Sub
 
     <Fact>
