@@ -157,6 +157,7 @@ Public Class SBOChooseFromList
                                     dtCFL.Rows.Remove(intSelectedRows(intCheck))
                                 Next
                             End If
+                            objSBOForm.Freeze(False)
                             ' Set before calling the parent, so the deactivation caused by the
                             ' parent taking focus does not pull this window back.
                             boolShouldClosed = True
