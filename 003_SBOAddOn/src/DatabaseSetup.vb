@@ -47,8 +47,10 @@ Public Module DatabaseSetup
                         Exit Sub
                     End If
                 Else
+                    If System.Runtime.InteropServices.Marshal.IsComObject(UserTablesMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTablesMD)
                     Throw New Exception("Table already exists with different Type")
                 End If
+                If System.Runtime.InteropServices.Marshal.IsComObject(UserTablesMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTablesMD)
             End If
 
         Catch ex As Exception
