@@ -5,7 +5,7 @@ Public Module DatabaseSetup
 
     ''' <summary>
     ''' Creates user table Name, or updates the description of an existing table of the same Type.
-    ''' Throws if the table exists with another Type or if Add fails.
+    ''' Throws if the table exists with another Type or if Add or Update fails.
     ''' </summary>
     Public Sub AddUserTable(ByVal Name As String, ByVal Description As String, ByVal Type As BoUTBTableType)
         Dim UserTablesMD As SAPbobsCOM.UserTablesMD
@@ -42,8 +42,9 @@ Public Module DatabaseSetup
                 If UserTablesMD.TableType = Type Then
                     If UserTablesMD.TableDescription <> Description Then
                         UserTablesMD.TableDescription = Description
-                        UserTablesMD.Update()
+                        lRetCode = UserTablesMD.Update()
                         If System.Runtime.InteropServices.Marshal.IsComObject(UserTablesMD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(UserTablesMD)
+                        If lRetCode <> 0 Then Throw New Exception(Globals.objSBOCompany.GetLastErrorDescription)
                         Exit Sub
                     End If
                 Else
