@@ -81,6 +81,7 @@ Public Module GeneralFuncs
                     oRecordSet.MoveNext()
                 Next
             End If
+            If System.Runtime.InteropServices.Marshal.IsComObject(oRecordSet) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
 
             If AddLastAddNew Then
                 ItemValidValues.Add("Add New", "Add New")
