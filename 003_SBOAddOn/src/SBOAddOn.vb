@@ -132,7 +132,7 @@ Public MustInherit Class SBOAddOn
                 My.Computer.FileSystem.WriteAllText(i, strXML, False)
             End If
         Catch ex As Exception
-
+            objSBOApp.StatusBar.SetText(ex.Message)
         End Try
     End Sub
 
