@@ -410,7 +410,9 @@ Public MustInherit Class SBOAddOn
 
             objSBOForm.HandleDataEvent(BusinessObjectInfo, BubbleEvent)
         Catch ex As Exception
-
+            ' A form not tracked yet (a user form raises data events while it loads) is skipped
+            ' like its item events; a handler's error is shown.
+            If Not IsNothing(objSBOForm) Then objSBOApp.StatusBar.SetText(ex.Message)
         End Try
 
     End Sub
