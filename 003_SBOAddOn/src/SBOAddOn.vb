@@ -441,7 +441,7 @@ Public MustInherit Class SBOAddOn
                 End If
 
                 ' Events from forms that were opened before they were tracked are ignored.
-                If IsNothing(objSBOForm) Then Exit Sub
+                If IsNothing(objSBOForm) Then Exit Try
 
                 If IsNothing(objSBOForm) = False Then
                     Select Case pVal.EventType
