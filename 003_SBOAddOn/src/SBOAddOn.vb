@@ -501,6 +501,8 @@ Public MustInherit Class SBOAddOn
                 MenuHandler.Invoke(pVal, BubbleEvent)
             End If
         Else
+            ' With no form open there is no active form to offer the menu to.
+            If objSBOApp.Forms.Count = 0 Then Exit Sub
             strFormUID = objSBOApp.Forms.ActiveForm.UniqueID
 
             colSBOForms.TryGetValue(strFormUID, objSboForm)
