@@ -8,10 +8,10 @@ Public MustInherit Class SBOForm
         betNone = 0
         betAdd = 1282
         betFind = 1281
-        betFirst = 1291
-        betLast = 1290
-        betNext = 1289
-        betPrevious = 1288
+        betFirst = 1290
+        betLast = 1291
+        betNext = 1288
+        betPrevious = 1289
     End Enum
 #End Region
 

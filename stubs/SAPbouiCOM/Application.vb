@@ -45,8 +45,8 @@ Partial Public Class Application
         objMods.Add("43523", "Administration", BoMenuType.mt_POPUP)
         objMods.Add("43535", "Reports", BoMenuType.mt_POPUP)
         With Menus.Add("1280", "Data", BoMenuType.mt_POPUP).SubMenus
-            .Add("1281", "Find") : .Add("1282", "Add") : .Add("1288", "Previous Record")
-            .Add("1289", "Next Record") : .Add("1290", "Last Record") : .Add("1291", "First Record")
+            .Add("1281", "Find") : .Add("1282", "Add") : .Add("1288", "Next Record")
+            .Add("1289", "Previous Record") : .Add("1290", "First Record") : .Add("1291", "Last Record")
         End With
         LoadSession(SessionFile)
     End Sub

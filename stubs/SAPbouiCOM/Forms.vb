@@ -199,7 +199,7 @@ Public Class Form
         End If
     End Sub
 
-    ''' <summary>Record menus 1288-1291: previous, next, last, first, wrapping around like the client.</summary>
+    ''' <summary>Record menus 1288-1291: next, previous, first, last, wrapping around like the client.</summary>
     Friend Sub Browse(MenuUID As String)
         Dim strT As String = "", strF As String = ""
         If Header(strT, strF) Is Nothing Then Exit Sub
@@ -207,10 +207,10 @@ Public Class Form
         If keys.Count = 0 Then Exit Sub
         Dim i As Integer = keys.IndexOf(strRecordKey)
         Select Case MenuUID
-            Case "1291" : i = 0
-            Case "1290" : i = keys.Count - 1
-            Case "1289" : i = (i + 1) Mod keys.Count
-            Case "1288" : i = If(i <= 0, keys.Count - 1, i - 1)
+            Case "1290" : i = 0
+            Case "1291" : i = keys.Count - 1
+            Case "1288" : i = (i + 1) Mod keys.Count
+            Case "1289" : i = If(i <= 0, keys.Count - 1, i - 1)
         End Select
         LoadWithEvents(keys(i))
     End Sub

@@ -20,7 +20,7 @@ Public Class JobTests
     Public Sub SettingsAreSavedAndTheNewAddressIsUsed()
         Using objHost As New AddOnHost()
             Dim strOut As String = objHost.Run("menu COR_ELVATIA_003", "set 5 ${ELVATIA_URL}", "set 7 6", "press 1", "close",
-                                               "menu COR_ELVATIA_002", "menu 1291", "print")
+                                               "menu COR_ELVATIA_002", "menu 1290", "print")
             Assert.Equal(objHost.Url, objHost.Value("SELECT U_SrvAddr FROM [@COR_ELVATIA_SETTINGS]"))
             Assert.Equal("6", objHost.Value("SELECT U_MinDirFrz FROM [@COR_ELVATIA_SETTINGS]"))
             Assert.Contains("C001 Alpha Ltd (511111111)", strOut)
@@ -31,7 +31,7 @@ Public Class JobTests
     Public Sub QueryFormBrowsesCustomersAroundAndShowsServiceErrors()
         Using objHost As New AddOnHost()
             objHost.BuildSchema()
-            Dim strOut As String = objHost.Run("menu COR_ELVATIA_002", "menu 1290", "menu 1289", "print", "menu 1288", "press 45", "print")
+            Dim strOut As String = objHost.Run("menu COR_ELVATIA_002", "menu 1291", "menu 1288", "print", "menu 1289", "press 45", "print")
             Assert.Contains("No data for ID 599999999", strOut)
             Assert.Contains("C001 Alpha Ltd (511111111)", strOut)
             Assert.Contains("15 = 750,000", strOut)

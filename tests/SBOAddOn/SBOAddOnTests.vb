@@ -50,7 +50,7 @@ Public Class SBOAddOnTests
         Play("menu T_M1")
         Assert.Equal({"T_M1 True", "T_M1 False", "T_M1 True"}, objAddOn.Clicks)
         Dim objForm = Open()
-        Play("menu 1289")
+        Play("menu 1288")
         Assert.Equal({"betNext True", "betNext False"}, objForm.Log)
     End Sub
 
