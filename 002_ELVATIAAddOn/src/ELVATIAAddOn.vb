@@ -114,7 +114,7 @@ Public NotInheritable Class ELVATIAAddOn
             Try
                 ' A failed Add is ignored so the remaining form types are still mapped to
                 ' ELVATIAGeneralDocForm.
-                colHadledFromTypes.Add(SBOBDIBusinessLogic.BusinessLogic.DocBehaiorForms(i), GetType(ELVATIAGeneralDocForm))
+                colHandledFormTypes.Add(SBOBDIBusinessLogic.BusinessLogic.DocBehaiorForms(i), GetType(ELVATIAGeneralDocForm))
             Catch ex As Exception
             End Try
         Next

@@ -8,7 +8,7 @@ Public Class ELVATIAGeneralDocForm
     ''' <summary>
     ''' Form type this class attaches to. FormType and FormTypeEX both return it.
     ''' </summary>
-    Private Shared strFormType As String = "-1111111"
+    Private Shared strFormType As String = DummyFormTypeEx
     ''' <summary>
     ''' True once the card in item "4" has passed the freeze check, so repeated validates on the
     ''' same card do not check or prompt again. It is cleared when a new card is chosen or the field

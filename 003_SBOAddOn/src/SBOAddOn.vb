@@ -26,10 +26,10 @@ Public MustInherit Class SBOAddOn
     Protected objSBOUser As SAPbobsCOM.Users
 
     'A private variable to hold the collection of handled form types
-    Protected colHadledFromTypes As New Dictionary(Of String, Type)
+    Protected colHandledFormTypes As New Dictionary(Of String, Type)
     'A private variable to hold the collection of Loaded SBO forms
     Public colSBOForms As New SBOFormCollection
-    'A private variable to hold the collection of child forms launched from the SBOCompoennt Parent
+    'A private variable to hold the collection of child forms launched from the SBOComponent Parent
     Protected colChildForms As Dictionary(Of String, SBOParentForm)
     'A private variable to hold the collection of Menu functions binded to a specific handlers
     Protected dicMenus As New Dictionary(Of String, [SBOMenuEvent])
@@ -47,9 +47,9 @@ Public MustInherit Class SBOAddOn
     Protected Structure SBOParentForm
         Public objParentForm As SBOForm
         Public strItemUID As String
-        Public Sub New(ByVal ParentForm As SBOForm, ByVal IteUID As String)
+        Public Sub New(ByVal ParentForm As SBOForm, ByVal ItemUID As String)
             objParentForm = ParentForm
-            strItemUID = IteUID
+            strItemUID = ItemUID
         End Sub
     End Structure
     Protected Delegate Sub SBOMenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
@@ -65,8 +65,6 @@ Public MustInherit Class SBOAddOn
     ''' so the override must not depend on fields that constructor sets.
     ''' </summary>
     Protected Sub New(ByVal strConnectionString As String, Optional ByVal GetDIObject As Boolean = False)
-        Dim strD As String
-        strD = ""
         'Sets the application object
         SetApplication(AddOnIdentifier, strConnectionString)
         'Sets the application in the global object
@@ -79,7 +77,7 @@ Public MustInherit Class SBOAddOn
             Globals.objSBOCompany = objSBOCompany
 
             'If it fails for any reason then throw an exception
-            If IsNothing(objSBOCompany) Then Throw New Exception("Error while initiating the Add-On" & vbCrLf & strD)
+            If IsNothing(objSBOCompany) Then Throw New Exception("Error while initiating the Add-On" & vbCrLf)
 
             ' The schema is checked only when GetDIObject is True. BuildDBSchema runs only if
             ' VerifyDBSchema returns False, and construction fails if both return False.
@@ -113,12 +111,12 @@ Public MustInherit Class SBOAddOn
         If pVal.BeforeAction Then Exit Sub
         Try
             Dim oForm As SAPbouiCOM.Form
-            Dim i As String
-            Dim strT = InputBox("Type Form UniqueID", , , -1, -1)
+            Dim strFileName As String
+            Dim strFormUID = InputBox("Type Form UniqueID", , , -1, -1)
 
             ' An empty input exports the active form instead of looking one up.
-            If strT <> "" Then
-                oForm = objSBOApp.Forms.GetForm(strT, 1)
+            If strFormUID <> "" Then
+                oForm = objSBOApp.Forms.GetForm(strFormUID, 1)
             Else
                 oForm = objSBOApp.Forms.ActiveForm
             End If
@@ -126,10 +124,10 @@ Public MustInherit Class SBOAddOn
             If Not IsNothing(oForm) Then
                 ' The file is named after the form title in the application folder, and an
                 ' existing file is overwritten.
-                i = My.Application.Info.DirectoryPath & "\" & oForm.Title & ".xml"
+                strFileName = My.Application.Info.DirectoryPath & "\" & oForm.Title & ".xml"
                 Dim strXML As String
                 strXML = oForm.GetAsXML
-                My.Computer.FileSystem.WriteAllText(i, strXML, False)
+                My.Computer.FileSystem.WriteAllText(strFileName, strXML, False)
             End If
         Catch ex As Exception
             objSBOApp.StatusBar.SetText(ex.Message)
@@ -299,12 +297,12 @@ Public MustInherit Class SBOAddOn
             Try
                 ' FormType and FormEvents are read as Shared properties (the target is Nothing),
                 ' so every SBOForm subclass must expose them as Shared. A type whose FormType is
-                ' "-1111111" gets no registration and no filters.
+                ' DummyFormTypeEx gets no registration and no filters.
                 strFormType = SBOType.InvokeMember("FormType", Reflection.BindingFlags.GetProperty, Nothing, Nothing, New Object() {})
-                If strFormType <> "-1111111" Then
+                If strFormType <> SBOForm.DummyFormTypeEx Then
                     ' Add throws on a form type that is already registered, and the Catch rethrows
                     ' it. Two subclasses with the same FormType therefore stop construction.
-                    colHadledFromTypes.Add(strFormType, SBOType)
+                    colHandledFormTypes.Add(strFormType, SBOType)
                     Try
                         ' A subclass without its own FormEvents falls back to the base
                         ' SBOForm.FormEvents list.
@@ -397,7 +395,7 @@ Public MustInherit Class SBOAddOn
                 Exit Sub
             End If
         End If
-        colHadledFromTypes.TryGetValue(BusinessObjectInfo.FormTypeEx, objFormtype)
+        colHandledFormTypes.TryGetValue(BusinessObjectInfo.FormTypeEx, objFormtype)
         ' Data events for unregistered form types go on to the client without handling.
         If IsNothing(objFormtype) Then Exit Sub
 
@@ -427,7 +425,7 @@ Public MustInherit Class SBOAddOn
                 Exit Sub
             End If
         End If
-        colHadledFromTypes.TryGetValue(pVal.FormTypeEx, objFormtype)
+        colHandledFormTypes.TryGetValue(pVal.FormTypeEx, objFormtype)
         If IsNothing(objFormtype) = False Then
             If Not objFormtype.IsSubclassOf(GetType(SBOForm)) Then Throw New Exception("System Error")
             Try

@@ -118,7 +118,7 @@ Public Class SBOChooseFromList
 #Region " Event Handlers "
     Public Overrides Sub HandleItemEvent(pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
         Dim intCursor, intCheck As Integer
-        Dim intSelectedRows() As Integer
+        Dim intUnselectedRows() As Integer
         ' Activation clears the close flag, so the focus-keeping below applies again.
         If pVal.EventType = SAPbouiCOM.BoEventTypes.et_FORM_ACTIVATE Then boolShouldClosed = False
         ' Until a choice is returned, deactivation re-selects this window and keeps it in front.
@@ -139,22 +139,22 @@ Public Class SBOChooseFromList
                             ' GetDataTableRowIndex.
                             For intCursor = 0 To grCFL.Rows.Count - 1 Step 1
                                 If grCFL.Rows.IsSelected(intCursor) = False Then
-                                    If IsNothing(intSelectedRows) Then
-                                        ReDim intSelectedRows(0)
+                                    If IsNothing(intUnselectedRows) Then
+                                        ReDim intUnselectedRows(0)
                                     Else
-                                        ReDim Preserve intSelectedRows(intSelectedRows.Length)
+                                        ReDim Preserve intUnselectedRows(intUnselectedRows.Length)
                                     End If
-                                    intSelectedRows(intSelectedRows.Length - 1) = _
-                                        (CType(grCFL, SAPbouiCOM.IGrid)).GetDataTableRowIndex(intCursor)
+                                    intUnselectedRows(intUnselectedRows.Length - 1) = _
+                                        grCFL.GetDataTableRowIndex(intCursor)
                                 End If
                             Next
                             ' After this, dtCFL holds only the selected rows, and that is what the
                             ' parent receives. Sorted first, so the removal runs from the highest
                             ' index down and no index shifts.
-                            If Not IsNothing(intSelectedRows) Then
-                                Array.Sort(intSelectedRows)
-                                For intCheck = intSelectedRows.Length - 1 To 0 Step -1
-                                    dtCFL.Rows.Remove(intSelectedRows(intCheck))
+                            If Not IsNothing(intUnselectedRows) Then
+                                Array.Sort(intUnselectedRows)
+                                For intCheck = intUnselectedRows.Length - 1 To 0 Step -1
+                                    dtCFL.Rows.Remove(intUnselectedRows(intCheck))
                                 Next
                             End If
                             objSBOForm.Freeze(False)

@@ -29,7 +29,7 @@ Public MustInherit Class SBOUserForm
 
         Try
             ' Incremented before loading so the UID is new, and undone on failure below.
-            i += 1
+            intFormCounter += 1
             If Not (LoadUserForm(FormTypeEX, UseLoadBatch, strError)) Then
                 If strError = "" Then strError = "Error creating form"
                 Throw New Exception(strError)
@@ -38,7 +38,7 @@ Public MustInherit Class SBOUserForm
         Catch objException As Exception
             ' Closes a partly built form before rethrowing, so no orphan window is left open.
             If Not IsNothing(objSBOForm) Then objSBOForm.Close()
-            i -= 1
+            intFormCounter -= 1
             Throw
         End Try
 
@@ -70,13 +70,13 @@ Public MustInherit Class SBOUserForm
 
 #Region " Functions and Procedures "
     ''' <summary>
-    ''' Shared across all user forms. With type "COR_F_CFL" and i = 3, the UID is "COR_F_CFL_3".
+    ''' Shared across all user forms. With type "COR_F_CFL" and a counter of 3, the UID is "COR_F_CFL_3".
     ''' </summary>
-    Private Shared i As Integer = 0
+    Private Shared intFormCounter As Integer = 0
     Private Function LoadUserForm(strFormType As String, boolUseLoadBatch As Boolean, _
                                  ByRef strError As String) As Boolean
         Dim objFormCreationParams As SAPbouiCOM.FormCreationParams
-        Dim strFormUID As String = strFormType & FORM_PREFIX & i.ToString()
+        Dim strFormUID As String = strFormType & FORM_PREFIX & intFormCounter.ToString()
         Try
             If boolUseLoadBatch Then
                 If strXMLData = "" Then Throw New Exception("No form data found")
@@ -137,9 +137,9 @@ Public MustInherit Class SBOUserForm
     ''' <summary>
     ''' Shares the counter with form UIDs, so generated IDs never repeat within the process.
     ''' </summary>
-    Protected Shared Function GetNewUniqueID(val As String) As String
-        i += 1
-        Return val & FORM_PREFIX & i.ToString()
+    Protected Shared Function GetNewUniqueID(Prefix As String) As String
+        intFormCounter += 1
+        Return Prefix & FORM_PREFIX & intFormCounter.ToString()
     End Function
 
 #End Region

@@ -20,20 +20,20 @@ Public MustInherit Class SBOUserMenu
 #End Region
 
 #Region " Event Handlers "
-    Public Delegate Sub fff()
+    Public Delegate Sub ClickHandler()
     Public Sub bb()
 
 
     End Sub
 
-    Public Sub qq(rr As fff)
+    Public Sub SetClickHandler(Handler As ClickHandler)
 
     End Sub
 
-    Public Sub gg(ss As [Delegate])
-        ' Wraps this entry's Click in an fff delegate and passes it to qq.
-        Dim aa As New fff(AddressOf Click)
-        qq(aa)
+    Public Sub RegisterClick(Handler As [Delegate])
+        ' Wraps this entry's Click in a ClickHandler delegate and passes it to SetClickHandler.
+        Dim objClickHandler As New ClickHandler(AddressOf Click)
+        SetClickHandler(objClickHandler)
     End Sub
 #End Region
 

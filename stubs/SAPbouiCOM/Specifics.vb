@@ -312,14 +312,9 @@ End Class
 #End Region
 
 #Region "Grid"
-Public Interface IGrid
-    Function GetDataTableRowIndex(RowIndex As Integer) As Integer
-End Interface
-
 ''' <summary>Shows a DataTable: grid row n (from 0) is the table's row n, until a column's title sorts the grid.</summary>
 Public Class Grid
     Inherits ItemSpecific
-    Implements IGrid
     Private objDt As DataTable, lstOrder As List(Of Integer)
     Public ReadOnly Columns As New GridColumns With {.objGrid = Me}, Rows As New GridRows With {.objGrid = Me}, CommonSetting As New CommonSetting
 
@@ -332,7 +327,7 @@ Public Class Grid
         End Set
     End Property
 
-    Public Function GetDataTableRowIndex(RowIndex As Integer) As Integer Implements IGrid.GetDataTableRowIndex
+    Public Function GetDataTableRowIndex(RowIndex As Integer) As Integer
         Return If(lstOrder Is Nothing, RowIndex, lstOrder(RowIndex))
     End Function
 

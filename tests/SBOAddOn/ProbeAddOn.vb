@@ -137,10 +137,10 @@ Public Class ProbeForm
     Protected Overrides Sub SetItemsToListen() : End Sub
 End Class
 
-''' <summary>A probe whose form type is not registered (the framework's "-1111111").</summary>
+''' <summary>A probe whose form type is not registered (the framework's DummyFormTypeEx).</summary>
 Public Class HiddenProbe
     Inherits ProbeForm
-    Public Shared Shadows ReadOnly Property FormType As String = "-1111111"
+    Public Shared Shadows ReadOnly Property FormType As String = DummyFormTypeEx
 
     Public Sub New(AddOn As SBOAddOn.SBOAddOn)
         MyBase.New(AddOn)
