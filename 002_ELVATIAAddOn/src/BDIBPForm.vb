@@ -3,7 +3,7 @@ Imports SBOAddOn
 Public Class BDIBPForm
     Inherits SBOForm
 
-    Private _boolIsFrozen As Boolean
+    Private _boolIdentityChanged As Boolean
     Private Shared strFormType As String = "134"
 
     Public Sub New(ByVal SBOAddOn As SBOAddOn.SBOAddOn, ByVal Form As SAPbouiCOM.Form)
@@ -82,7 +82,7 @@ Public Class BDIBPForm
                     ' The flag is raised in the before-action pass and read in the
                     ' after-action pass of the same update. Only a change to tax ID or default
                     ' bank code, account or branch raises it.
-                    _boolIsFrozen = False
+                    _boolIdentityChanged = False
                     Dim objOCRD As SAPbobsCOM.BusinessPartners = objSBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners)
                     objOCRD.GetByKey(strKey)
                     ' objOCRD still holds the stored record, and the data source holds the
@@ -92,14 +92,14 @@ Public Class BDIBPForm
                     objOCRD.DefaultBankCode <> objSboDS.GetValue("DflBankKey", 0) Or _
                     objOCRD.DefaultAccount <> objSboDS.GetValue("DflAccount", 0) Or _
                     objOCRD.DefaultBranch <> objSboDS.GetValue("DflBranch", 0) Then
-                        _boolIsFrozen = True
+                        _boolIdentityChanged = True
                     End If
                     If System.Runtime.InteropServices.Marshal.IsComObject(objOCRD) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objOCRD)
                 Else
                     ' OnUpdateCard runs only when the flag was raised and the update
                     ' succeeded. The flag is cleared first so a later update cannot reuse it.
-                    If _boolIsFrozen = True And BusinessObjectInfo.ActionSuccess = True Then
-                        _boolIsFrozen = False
+                    If _boolIdentityChanged = True And BusinessObjectInfo.ActionSuccess = True Then
+                        _boolIdentityChanged = False
                         SBOBDIBusinessLogic.BPActions.OnUpdateCard(strKey)
                     End If
                 End If

@@ -18,7 +18,7 @@ Public NotInheritable Class ELVATIAAddOn
         BusinessLogic.SBOCompany = objSBOCompany
 
         ' Document forms only get the extra event filters when HandleDocsBehavior is set.
-        If BusinessLogic.HandleDocsBehavior Then SetDocBehaviorEventsFiler()
+        If BusinessLogic.HandleDocsBehavior Then SetDocBehaviorEventsFilter()
     End Sub
 
     Protected Overrides ReadOnly Property AddOnIdentifier() As String
@@ -75,7 +75,7 @@ Public NotInheritable Class ELVATIAAddOn
 
 #Region "Forms"
 
-    Private Sub SetDocBehaviorEventsFiler()
+    Private Sub SetDocBehaviorEventsFilter()
         Dim dctDocFormTypesToPos As New Dictionary(Of BoEventTypes, Integer)
         Dim objEventFilter As EventFilter
         Dim efltrs As EventFilters = objSBOApp.GetFilter

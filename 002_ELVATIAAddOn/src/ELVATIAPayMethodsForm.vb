@@ -85,11 +85,11 @@ Partial Public Class ELVATIAPayMethodsForm
                             If Not CheckBankAccountValidity(i, strErrDesc) Then
                                 ' Button 1 cancels the press so nothing is saved. Button 2 moves
                                 ' on to the next row. Button 3 stops checking the remaining rows.
-                                intRet = objSBOApp.MessageBox("בדיקת חשבון הבנק שצוין בשורה " & i.ToString & " העלתה שגיאה:" & vbNewLine & strErrDesc, CInt("1"), "בטל", "התעלם", "התעלם מהכל")
+                                intRet = objSBOApp.MessageBox("בדיקת חשבון הבנק שצוין בשורה " & i.ToString & " העלתה שגיאה:" & vbNewLine & strErrDesc, 1, "בטל", "התעלם", "התעלם מהכל")
                                 If intRet = 1 Then
                                     BubbleEvent = False
                                     Exit Sub
-                                ElseIf intRet = "3" Then
+                                ElseIf intRet = 3 Then
                                     Exit For
                                 End If
                             End If

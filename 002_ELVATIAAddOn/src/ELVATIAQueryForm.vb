@@ -242,7 +242,7 @@ Partial Public Class ELVATIAQueryForm
         Dim rlLights() As ELVATIA.ELVATIAInfo.RedLight
         Dim rlToAdd As ELVATIA.ELVATIAInfo.RedLight
         Dim rs As SAPbobsCOM.Recordset
-        Dim boELVATIA As SAPbobsCOM.SBObob
+        Dim objBridge As SAPbobsCOM.SBObob
         Dim intLoop As Integer
 
         Try
@@ -250,7 +250,7 @@ Partial Public Class ELVATIAQueryForm
             ' when an update step throws.
             objSBOForm.Freeze(True)
             CType(objSBOForm.Items.Item("44").Specific, SAPbouiCOM.EditText).String = Info.ValidDate
-            boELVATIA = objSBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
+            objBridge = objSBOCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
             ' Clears the matrix so lights from the previous customer do not remain when the
             ' new report has none.
             mRedLights.Clear()
@@ -273,7 +273,7 @@ Partial Public Class ELVATIAQueryForm
                             objSBOForm.DataSources.UserDataSources.Item("USER_01").Value = intLoop + 1
                             ' Format_DateToString returns a recordset whose first field holds
                             ' the date formatted as text.
-                            rs = boELVATIA.Format_DateToString(rlToAdd.RLDate)
+                            rs = objBridge.Format_DateToString(rlToAdd.RLDate)
                             objSBOForm.DataSources.UserDataSources.Item("USER_02").Value = rs.Fields.Item(0).Value
                             ' Falls back to the source code when the source name is empty. IIf
                             ' evaluates both arguments.
