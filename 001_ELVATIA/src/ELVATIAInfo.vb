@@ -1065,7 +1065,7 @@ Public Class ELVATIAInfo
                                 End If
 
                                 If objInfo.SelectSingleNode("ORODOMMESHDATE").InnerText <> "" Then
-                                    objRes.RedLightsGradeDate = ELVATIASession.ParseDateFromXML(objInfo.SelectSingleNode("ORODOMMESHDATE ").InnerText)
+                                    objRes.RedLightsGradeDate = ELVATIASession.ParseDateFromXML(objInfo.SelectSingleNode("ORODOMMESHDATE").InnerText)
                                 End If
                             Catch ex As Exception
                             End Try
