@@ -17,7 +17,7 @@ Class Action
     Private WithEvents FileWatcher As System.IO.FileSystemWatcher
     Declare Function EndInstallEx Lib "AddOnInstallAPI.dll" (ByVal str As String, ByVal b As Boolean) As Integer
     Declare Function EndUninstall Lib "AddOnInstallAPI.dll" (ByVal str As String, ByVal b As Boolean) As Integer
-    Declare Function SetAddOnFolder Lib "AddOnInstallAPI.dll" (ByVal srrPath As String) As Integer
+    Declare Function SetAddOnFolder Lib "AddOnInstallAPI.dll" (ByVal strPath As String) As Integer
     Declare Function RestartNeeded Lib "AddOnInstallAPI.dll" () As Integer
     Declare Function B1Info Lib "AddOnInstallAPI.dll" (ByRef lpBuffer As String, ByVal length As Integer) As Integer
 
@@ -116,11 +116,8 @@ Class Action
     Public Shared Function ReadPath() As String
 
         Dim ErrInfo As String = ""
-        Dim ReturnFromReadPath As String
         ' The install folder is read from the "HelloWorld" value under HKLM\SOFTWARE.
         Dim strValue = RegValue(RegistryHive.LocalMachine, "SOFTWARE", "HelloWorld", ErrInfo)
-
-        ReturnFromReadPath = strValue
 
         If strValue = "" Then
 
@@ -128,7 +125,7 @@ Class Action
 
         End If
 
-        Return ReturnFromReadPath
+        Return strValue
     End Function
 
 
