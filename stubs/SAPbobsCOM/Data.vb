@@ -10,17 +10,17 @@ Friend Class DbRow
     Friend Sub New(ByVal Db As StubDatabase, ByVal Table As String)
         Me.Db = Db
         Me.Table = Table
-        For Each c As DataColumn In Db.Query("SELECT * FROM " & Q(Table) & " LIMIT 0").Columns
+        For Each c As DataColumn In Db.Query("SELECT * FROM " & QuoteName(Table) & " LIMIT 0").Columns
             dicTypes(c.ColumnName) = c.DataType
             Vals(c.ColumnName) = Blank(Nothing, c.DataType)
         Next
         ' A new row starts with the columns' defaults (a default is a constant of the table's own DDL).
-        For Each r As DataRow In Db.Query("PRAGMA table_info(" & Q(Table) & ")").Rows
+        For Each r As DataRow In Db.Query("PRAGMA table_info(" & QuoteName(Table) & ")").Rows
             If Not IsDBNull(r("dflt_value")) Then Vals(CStr(r("name"))) = Db.Query("SELECT " & CStr(r("dflt_value"))).Rows(0)(0)
         Next
     End Sub
 
-    Friend Shared Function Q(ByVal Name As String) As String
+    Friend Shared Function QuoteName(ByVal Name As String) As String
         Return """" & Name.Replace("""", "") & """"
     End Function
 
@@ -45,7 +45,7 @@ Friend Class DbRow
     End Property
 
     Friend Function Load(ByVal KeyColumn As String, ByVal Key As Object) As Boolean
-        Dim dt As DataTable = Db.Query("SELECT * FROM " & Q(Table) & " WHERE " & Q(KeyColumn) & " = ?", Key)
+        Dim dt As DataTable = Db.Query("SELECT * FROM " & QuoteName(Table) & " WHERE " & QuoteName(KeyColumn) & " = ?", Key)
         If dt.Rows.Count = 0 Then Return False
         Fill(dt.Rows(0))
         Return True
@@ -66,15 +66,15 @@ Friend Class DbRow
 
     ''' <summary>Inserts the row; an empty DocEntry gets the next number.</summary>
     Friend Sub Insert()
-        If Vals.ContainsKey("DocEntry") AndAlso Val(Vals("DocEntry")) = 0 Then Vals("DocEntry") = Db.Query("SELECT IFNULL(MAX(DocEntry), 0) + 1 FROM " & Q(Table)).Rows(0)(0)
+        If Vals.ContainsKey("DocEntry") AndAlso Val(Vals("DocEntry")) = 0 Then Vals("DocEntry") = Db.Query("SELECT IFNULL(MAX(DocEntry), 0) + 1 FROM " & QuoteName(Table)).Rows(0)(0)
         Dim lstK As List(Of String) = Vals.Keys.ToList()
-        Db.Execute("INSERT INTO " & Q(Table) & " (" & String.Join(", ", lstK.Select(AddressOf Q)) & ") VALUES (" & String.Join(", ", lstK.Select(Function(k) "?")) & ")", lstK.Select(AddressOf Param).ToArray())
+        Db.Execute("INSERT INTO " & QuoteName(Table) & " (" & String.Join(", ", lstK.Select(AddressOf QuoteName)) & ") VALUES (" & String.Join(", ", lstK.Select(Function(k) "?")) & ")", lstK.Select(AddressOf Param).ToArray())
     End Sub
 
     ''' <summary>Writes every column of the row whose KeyColumn has this row's value; returns the rows changed.</summary>
     Friend Function Update(ByVal KeyColumn As String) As Integer
         Dim lstK As List(Of String) = Vals.Keys.ToList()
-        Return Db.Execute("UPDATE " & Q(Table) & " SET " & String.Join(", ", lstK.Select(Function(k) Q(k) & " = ?")) & " WHERE " & Q(KeyColumn) & " = ?", lstK.Select(AddressOf Param).Concat({Vals(KeyColumn)}).ToArray())
+        Return Db.Execute("UPDATE " & QuoteName(Table) & " SET " & String.Join(", ", lstK.Select(Function(k) QuoteName(k) & " = ?")) & " WHERE " & QuoteName(KeyColumn) & " = ?", lstK.Select(AddressOf Param).Concat({Vals(KeyColumn)}).ToArray())
     End Function
 End Class
 

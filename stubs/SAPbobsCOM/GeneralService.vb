@@ -118,7 +118,7 @@ Public Class GeneralService
         Dim objKey As Object = Params.GetProperty(strKey)
         If Not gd.Row.Load(strKey, objKey) Then Throw New Exception("No matching records found")
         For Each col In gd.Children
-            For Each r As DataRow In objDb.Query("SELECT * FROM " & DbRow.Q(col.Table) & " WHERE " & strKey & " = ? ORDER BY LineId", objKey).Rows
+            For Each r As DataRow In objDb.Query("SELECT * FROM " & DbRow.QuoteName(col.Table) & " WHERE " & strKey & " = ? ORDER BY LineId", objKey).Rows
                 col.Add().Row.Fill(r)
             Next
         Next
@@ -128,7 +128,7 @@ Public Class GeneralService
     Private Sub SaveLines(ByVal Data As GeneralData)
         Dim objKey As Object = Data.Row(strKey)
         For Each col In Data.Children
-            objDb.Execute("DELETE FROM " & DbRow.Q(col.Table) & " WHERE " & strKey & " = ?", objKey)
+            objDb.Execute("DELETE FROM " & DbRow.QuoteName(col.Table) & " WHERE " & strKey & " = ?", objKey)
             For i As Integer = 0 To col.Count - 1
                 col.Item(i).Row(strKey) = objKey
                 col.Item(i).Row("LineId") = i + 1

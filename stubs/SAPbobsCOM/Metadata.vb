@@ -35,7 +35,7 @@ Public Class UserTablesMD
             Case BoUTBTableType.bott_Document : strCols = "DocEntry INTEGER PRIMARY KEY, DocNum INTEGER"
             Case BoUTBTableType.bott_DocumentLines : strCols = "DocEntry INTEGER, LineId INTEGER, PRIMARY KEY (DocEntry, LineId)"
         End Select
-        objCompany.Database.Execute("CREATE TABLE " & DbRow.Q("@" & strName) & " (" & strCols & ")")
+        objCompany.Database.Execute("CREATE TABLE " & DbRow.QuoteName("@" & strName) & " (" & strCols & ")")
         objCompany.Database.Execute("INSERT INTO OUTB (TableName, Descr, ObjectType) VALUES (?, ?, ?)", strName, TableDescription, TableType.ToString())
         Return 0
     End Function
@@ -86,7 +86,7 @@ Public Class UserFieldsMD
         If Not Regex.IsMatch(Name, "^\w+$") Then Return objCompany.Fail(-41, "Invalid field name " & Name)
         If db.Columns(strTable).Contains("U_" & Name, StringComparer.OrdinalIgnoreCase) Then Return objCompany.Fail(-42, "Field U_" & Name & " already exists in " & strTable)
         Dim strType As String = If(Type = BoFieldTypes.db_Numeric OrElse Type = BoFieldTypes.db_Float, "NUMERIC", If(Type = BoFieldTypes.db_Date, "DATE", "TEXT"))
-        db.Execute("ALTER TABLE " & DbRow.Q(strTable) & " ADD COLUMN " & DbRow.Q("U_" & Name) & " " & strType)
+        db.Execute("ALTER TABLE " & DbRow.QuoteName(strTable) & " ADD COLUMN " & DbRow.QuoteName("U_" & Name) & " " & strType)
         Return 0
     End Function
 End Class

@@ -3,20 +3,20 @@
 Imports System.Xml
 
 Friend Module Batch
-    Private Function A(n As XmlElement, Name As String, Optional Def As String = "") As String
+    Private Function Attr(n As XmlElement, Name As String, Optional Def As String = "") As String
         Return If(n.HasAttribute(Name), n.GetAttribute(Name), Def)
     End Function
 
-    Private Function N(e As XmlElement, Name As String, Optional Def As Integer = 0) As Integer
-        Return CInt(Val(A(e, Name, Def.ToString())))
+    Private Function IntAttr(e As XmlElement, Name As String, Optional Def As Integer = 0) As Integer
+        Return CInt(Val(Attr(e, Name, Def.ToString())))
     End Function
 
-    Private Function B(e As XmlElement, Name As String, Def As Boolean) As Boolean
-        Dim s = A(e, Name).ToLower()
+    Private Function BoolAttr(e As XmlElement, Name As String, Def As Boolean) As Boolean
+        Dim s = Attr(e, Name).ToLower()
         Return If(s = "", Def, s = "1" OrElse s = "true")
     End Function
 
-    Private Function E(Of T)(s As String) As T
+    Private Function ParseEnum(Of T)(s As String) As T
         Return [Enum].Parse(GetType(T), s, True)
     End Function
 
@@ -33,38 +33,38 @@ Friend Module Batch
         Dim doc As New XmlDocument, res As New List(Of Form)
         doc.LoadXml(Xml)
         For Each fn As XmlElement In doc.SelectNodes("/Application/forms/action[@type='add']/form")
-            Dim f As New Form(App, If(UID, A(fn, "uid")), If(Type, A(fn, "FormType")), System)
+            Dim f As New Form(App, If(UID, Attr(fn, "uid")), If(Type, Attr(fn, "FormType")), System)
             If f.UniqueID = "" OrElse App.Forms.lst.Exists(Function(x) x.UniqueID = f.UniqueID) Then Throw New Exception("Form - Invalid or existing uid: " & f.UniqueID)
-            f.Title = A(fn, "title") : f.Left = N(fn, "left") : f.Top = N(fn, "top") : f.Width = N(fn, "width", 400) : f.Height = N(fn, "height", 300)
-            f.Visible = B(fn, "visible", True) : f.DefButton = A(fn, "default_button") : f.PaneLevel = N(fn, "pane", 1) : f.AutoManaged = B(fn, "AutoManaged", False)
-            f.ObjectType = A(fn, "ObjectType") : f.strKeyXml = A(fn, "stub_object")
-            Dim k = A(fn, "stub_key").Split("."c)
+            f.Title = Attr(fn, "title") : f.Left = IntAttr(fn, "left") : f.Top = IntAttr(fn, "top") : f.Width = IntAttr(fn, "width", 400) : f.Height = IntAttr(fn, "height", 300)
+            f.Visible = BoolAttr(fn, "visible", True) : f.DefButton = Attr(fn, "default_button") : f.PaneLevel = IntAttr(fn, "pane", 1) : f.AutoManaged = BoolAttr(fn, "AutoManaged", False)
+            f.ObjectType = Attr(fn, "ObjectType") : f.strKeyXml = Attr(fn, "stub_object")
+            Dim k = Attr(fn, "stub_key").Split("."c)
             If k.Length = 2 Then f.strKeyTable = k(0) : f.strKeyField = k(1)
             For Each d As XmlElement In fn.SelectNodes("datasources/dbdatasources/action/datasource")
-                f.DataSources.DBDataSources.Add(A(d, "tablename"))
+                f.DataSources.DBDataSources.Add(Attr(d, "tablename"))
             Next
             For Each d As XmlElement In fn.SelectNodes("datasources/userdatasources/action/datasource")
-                f.DataSources.UserDataSources.Add(A(d, "uid"), E(Of BoDataType)(A(d, "type", "dt_SHORT_TEXT")), N(d, "size"))
+                f.DataSources.UserDataSources.Add(Attr(d, "uid"), ParseEnum(Of BoDataType)(Attr(d, "type", "dt_SHORT_TEXT")), IntAttr(d, "size"))
             Next
             For Each d As XmlElement In fn.SelectNodes("datasources/DataTables/DataTable")
-                Dim t = f.DataSources.DataTables.Add(A(d, "Uid"))
+                Dim t = f.DataSources.DataTables.Add(Attr(d, "Uid"))
                 For Each c As XmlElement In d.SelectNodes("Columns/Column")
-                    t.Columns.Add(A(c, "Uid"), E(Of BoFieldsType)(A(c, "Type", "ft_AlphaNumeric")), N(c, "MaxLength"))
+                    t.Columns.Add(Attr(c, "Uid"), ParseEnum(Of BoFieldsType)(Attr(c, "Type", "ft_AlphaNumeric")), IntAttr(c, "MaxLength"))
                 Next
             Next
             For Each c As XmlElement In fn.SelectNodes("ChooseFromListCollection/action/ChooseFromList")
-                f.ChooseFromLists.lst.Add(New ChooseFromList With {.UniqueID = A(c, "UniqueID"), .ObjectType = A(c, "ObjectType")})
+                f.ChooseFromLists.lst.Add(New ChooseFromList With {.UniqueID = Attr(c, "UniqueID"), .ObjectType = Attr(c, "ObjectType")})
             Next
             For Each x As XmlElement In fn.SelectNodes("items/action/item")
-                Dim i = f.Items.Add(A(x, "uid"), ItemType(A(x, "type")))
-                i.Left = N(x, "left") : i.Top = N(x, "top") : i.Width = N(x, "width", 80) : i.Height = N(x, "height", 14)
-                i.Visible = B(x, "visible", True) : i.Enabled = B(x, "enabled", True) : i.FromPane = N(x, "from_pane") : i.ToPane = N(x, "to_pane")
+                Dim i = f.Items.Add(Attr(x, "uid"), ItemType(Attr(x, "type")))
+                i.Left = IntAttr(x, "left") : i.Top = IntAttr(x, "top") : i.Width = IntAttr(x, "width", 80) : i.Height = IntAttr(x, "height", 14)
+                i.Visible = BoolAttr(x, "visible", True) : i.Enabled = BoolAttr(x, "enabled", True) : i.FromPane = IntAttr(x, "from_pane") : i.ToPane = IntAttr(x, "to_pane")
                 Dim sp As XmlElement = x.SelectSingleNode("specific")
                 If sp IsNot Nothing Then Specific(f, i.objSpec, sp)
             Next
             f.ClearData()
-            Dim strMode = A(fn, "mode")
-            f.enMode = If(strMode = "", If(System OrElse f.HasObject, BoFormMode.fm_ADD_MODE, BoFormMode.fm_OK_MODE), E(Of BoFormMode)(strMode))
+            Dim strMode = Attr(fn, "mode")
+            f.enMode = If(strMode = "", If(System OrElse f.HasObject, BoFormMode.fm_ADD_MODE, BoFormMode.fm_OK_MODE), ParseEnum(Of BoFormMode)(strMode))
             App.Forms.lst.Add(f)
             res.Add(f)
         Next
@@ -74,15 +74,15 @@ Friend Module Batch
 
     Private Sub Bind(db As DataBind, e As XmlElement)
         Dim d As XmlElement = e.SelectSingleNode("databind")
-        If d IsNot Nothing AndAlso B(d, "databound", False) Then db.SetBound(True, A(d, "table"), A(d, "alias"))
+        If d IsNot Nothing AndAlso BoolAttr(d, "databound", False) Then db.SetBound(True, Attr(d, "table"), Attr(d, "alias"))
     End Sub
 
     Private Sub Specific(f As Form, s As ItemSpecific, sp As XmlElement)
         Bind(s.DataBind, sp)
-        Dim strCap = A(sp, "caption")
+        Dim strCap = Attr(sp, "caption")
         If TypeOf s Is EditText Then
             With CType(s, EditText)
-                .ChooseFromListUID = A(sp, "ChooseFromListUID") : .ChooseFromListAlias = A(sp, "ChooseFromListAlias")
+                .ChooseFromListUID = Attr(sp, "ChooseFromListUID") : .ChooseFromListAlias = Attr(sp, "ChooseFromListAlias")
             End With
         ElseIf TypeOf s Is StaticText Then
             CType(s, StaticText).Caption = strCap
@@ -90,20 +90,20 @@ Friend Module Batch
             CType(s, Button).Caption = strCap
         ElseIf TypeOf s Is CheckBox Then
             With CType(s, CheckBox)
-                .Caption = strCap : .ValOn = A(sp, "val_on", "Y") : .ValOff = A(sp, "val_off", "N")
+                .Caption = strCap : .ValOn = Attr(sp, "val_on", "Y") : .ValOff = Attr(sp, "val_off", "N")
             End With
         ElseIf TypeOf s Is Folder Then
             CType(s, Folder).Caption = strCap
         ElseIf TypeOf s Is PictureBox Then
-            CType(s, PictureBox).Picture = A(sp, "picture")
+            CType(s, PictureBox).Picture = Attr(sp, "picture")
         ElseIf TypeOf s Is Grid Then
-            If A(sp, "DataTable") <> "" Then CType(s, Grid).DataTable = f.DataSources.DataTables.Item(A(sp, "DataTable"))
+            If Attr(sp, "DataTable") <> "" Then CType(s, Grid).DataTable = f.DataSources.DataTables.Item(Attr(sp, "DataTable"))
         ElseIf TypeOf s Is Matrix Then
             Dim m As Matrix = s
-            m.NewLine = B(sp, "newline", False)
+            m.NewLine = BoolAttr(sp, "newline", False)
             For Each x As XmlElement In sp.SelectNodes("columns/action/column")
-                Dim c = m.Columns.Add(A(x, "uid"), ItemType(A(x, "type", "edit")))
-                c.TitleObject.Caption = A(x, "title") : c.Editable = B(x, "editable", True)
+                Dim c = m.Columns.Add(Attr(x, "uid"), ItemType(Attr(x, "type", "edit")))
+                c.TitleObject.Caption = Attr(x, "title") : c.Editable = BoolAttr(x, "editable", True)
                 Bind(c.DataBind, x)
             Next
         End If

@@ -154,14 +154,14 @@ Public Class Form
         Return If(Table = "", Nothing, DataSources.DBDataSources.Item(Table))
     End Function
 
-    Private Function Q(Sql As String, ParamArray Values() As Object) As List(Of DataRow)
+    Private Function QueryRows(Sql As String, ParamArray Values() As Object) As List(Of DataRow)
         Return objApp.Db.Query(Sql, Values).Rows.Cast(Of DataRow).ToList()
     End Function
 
     Friend Function LoadRecord(Key As String) As Boolean
         Dim strT As String = "", strF As String = ""
         If Header(strT, strF) Is Nothing Then Throw New Exception("Form " & TypeEx & " has no records")
-        If Q("SELECT 1 FROM """ & strT & """ WHERE """ & strF & """ = ?", Key).Count = 0 Then Return False
+        If QueryRows("SELECT 1 FROM """ & strT & """ WHERE """ & strF & """ = ?", Key).Count = 0 Then Return False
         ClearData()
         For Each ds In DataSources.DBDataSources.lst.Where(Function(d) d.cols.Contains(strF, StringComparer.OrdinalIgnoreCase))
             ds.Fill(objApp.Db.Query("SELECT * FROM """ & ds.TableName & """ WHERE """ & strF & """ = ? ORDER BY rowid", Key))
@@ -190,7 +190,7 @@ Public Class Form
         Dim strT As String = "", strF As String = "", hdr = Header(strT, strF)
         If hdr Is Nothing Then Exit Sub
         Dim a = hdr.cols.Where(Function(c) hdr.GetValue(c, 0) <> "").ToList()
-        Dim r = Q("SELECT """ & strF & """ FROM """ & strT & """ WHERE 1 = 1" & String.Concat(a.Select(Function(c) " AND """ & c & """ = ?")) &
+        Dim r = QueryRows("SELECT """ & strF & """ FROM """ & strT & """ WHERE 1 = 1" & String.Concat(a.Select(Function(c) " AND """ & c & """ = ?")) &
                   " ORDER BY """ & strF & """ LIMIT 1", a.Select(Function(c) CObj(hdr.GetValue(c, 0))).ToArray())
         If r.Count = 0 Then
             objApp.StatusBar.SetText("No matching records found", BoMessageTime.bmt_Short, BoStatusBarMessageType.smt_Warning)
@@ -203,7 +203,7 @@ Public Class Form
     Friend Sub Browse(MenuUID As String)
         Dim strT As String = "", strF As String = ""
         If Header(strT, strF) Is Nothing Then Exit Sub
-        Dim keys = Q("SELECT """ & strF & """ FROM """ & strT & """ ORDER BY """ & strF & """").Select(Function(r) CStr(r(0))).ToList()
+        Dim keys = QueryRows("SELECT """ & strF & """ FROM """ & strT & """ ORDER BY """ & strF & """").Select(Function(r) CStr(r(0))).ToList()
         If keys.Count = 0 Then Exit Sub
         Dim i As Integer = keys.IndexOf(strRecordKey)
         Select Case MenuUID
@@ -242,8 +242,8 @@ Public Class Form
         If Not Add AndAlso Key <> strRecordKey Then Throw New Exception("The key " & Field & " cannot be changed")
         Dim r = hdr.rows(0), strT = """" & hdr.TableName & """"
         If Add Then
-            If Q("SELECT 1 FROM " & strT & " WHERE """ & Field & """ = ?", Key).Count > 0 Then Throw New Exception("This entry already exists: " & Key)
-            If hdr.cols.Contains("DocEntry") AndAlso r("DocEntry") = "" Then r("DocEntry") = CStr(Q("SELECT IFNULL(MAX(DocEntry), 0) + 1 FROM " & strT)(0)(0))
+            If QueryRows("SELECT 1 FROM " & strT & " WHERE """ & Field & """ = ?", Key).Count > 0 Then Throw New Exception("This entry already exists: " & Key)
+            If hdr.cols.Contains("DocEntry") AndAlso r("DocEntry") = "" Then r("DocEntry") = CStr(QueryRows("SELECT IFNULL(MAX(DocEntry), 0) + 1 FROM " & strT)(0)(0))
             Insert(hdr.TableName, r)
         Else
             For Each c In hdr.cols.Where(Function(x) r(x) <> hdr.orig(0)(x))
