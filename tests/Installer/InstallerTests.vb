@@ -3,7 +3,7 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' Jobs 15 and 16: Installer.exe in a child process (UnInstall ends it) with Mono's polling file watcher, its
+''' Install and uninstall: Installer.exe in a child process (UnInstall ends it) with Mono's polling file watcher, its
 ''' registry in a temporary folder, its message boxes answered by xdotool; the host is the stand-in library,
 ''' whose log is beside it.
 ''' </summary>

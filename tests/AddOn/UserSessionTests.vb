@@ -1,10 +1,10 @@
 Imports Xunit
 
 ''' <summary>
-''' The add-on's jobs, each played as a user would on a session of the client stand-in through
+''' What the add-on does for its user, each played as a user would on a session of the client stand-in through
 ''' ELVATIAAddOn.exe itself.
 ''' </summary>
-Public Class JobTests
+Public Class UserSessionTests
 
     <Fact>
     Public Sub StartBuildsTheSchemaAddsTheMenusAndEndsWithTheClient()
